@@ -4,19 +4,19 @@ Public Class HW
 
 #Region "Event Definitions"
 
-  Public Delegate Sub ConvertActionEventHandler(ByVal Action As Zeus_Data.ACTION_EVENT, ByVal Param As Long)
+  Public Delegate Sub ConvertActionEventHandler(ByVal Action As ACTION_EVENT, ByVal Param As Long)
   Public Event ConvertAction As ConvertActionEventHandler
 
-  Public Delegate Sub PlaybackActionEventHandler(ByVal Action As Zeus_Data.ACTION_EVENT, ByVal Param As Long)
+  Public Delegate Sub PlaybackActionEventHandler(ByVal Action As ACTION_EVENT, ByVal Param As Long)
   Public Event PlaybackAction As PlaybackActionEventHandler
 
   Public Delegate Sub ActiveDeviceChangedEventHandler(ByRef sender As Object, ByRef activedevice As DorbeRen.DEVICE.Device)
   Public Event ActiveDeviceChanged As ActiveDeviceChangedEventHandler
 
-  Public Delegate Sub LoggingActionEventHandler(ByVal Action As Zeus_Data.ACTION_EVENT)
+  Public Delegate Sub LoggingActionEventHandler(ByVal Action As ACTION_EVENT)
   Public Event LoggingAction As LoggingActionEventHandler
 
-  Public Delegate Sub TestActionEventHandler(ByVal Action As Zeus_Data.ACTION_EVENT)
+  Public Delegate Sub TestActionEventHandler(ByVal Action As ACTION_EVENT)
   Public Event TestAction As TestActionEventHandler
 
   Public Delegate Sub HardwareErrorEventHandler(ByVal ErrorNo As String)
@@ -110,7 +110,7 @@ Public Class HW
     End Get
   End Property
 
-  Default Public ReadOnly Property Devices(ByVal Index As Integer) As DorbeRen.DEVICE.Device
+  Default Public ReadOnly Property Item(ByVal Index As Integer) As DorbeRen.DEVICE.Device
     Get
       Return _Devices(Index)
     End Get

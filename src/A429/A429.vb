@@ -8,12 +8,12 @@ Public Class [Set]
     Implements ISet
 
     Friend _TxChannel As TxChannel
-    Private _HW As HW.HW
+    Private _HW As HW
     Private _Name As String
     Private _Active As Boolean = False
     Private _MinorCyclePeriod As Double = 50
     Private _InterwordGap As Integer = 8
-    Private _Parity As HW.PARITY = PARITY.GOOD
+    Private _Parity As PARITY = PARITY.GOOD
     Private _HardwareControlledParity As Boolean = False
 
     Private _MinorCycleCollection As MinorCycleCollection
@@ -22,10 +22,10 @@ Public Class [Set]
     Private _SavedMinorCyclePeriod As Integer
     Private _SavedInterwordGap As Integer
     Private _SavedHardwareControlledParity As Boolean
-    Private _SavedParity As HW.PARITY
+    Private _SavedParity As PARITY
 
 #Region "set collection values"
-    Public ReadOnly Property HW() As HW.HW
+    Public ReadOnly Property HW() As HW
         Get
             Return _HW
         End Get
@@ -84,7 +84,7 @@ Public Class [Set]
         End Set
     End Property
     <System.ComponentModel.CategoryAttribute("Set")> _
-        Public Property Parity() As HW.PARITY
+        Public Property Parity() As PARITY
         Get
             Return _Parity
         End Get
@@ -145,7 +145,7 @@ Public Class [Set]
         End Get
     End Property
 
-    Public ReadOnly Property BusType() As HW.BUS_TYPE Implements ISet.BusType
+    Public ReadOnly Property BusType() As BUS_TYPE Implements ISet.BusType
         Get
             Return BUS_TYPE.A429
         End Get

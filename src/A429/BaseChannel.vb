@@ -128,7 +128,7 @@ Public MustInherit Class BaseChannel
     ''' <returns>LabelData for the range selected</returns>
     ''' <remarks>Will overload if an octal value is given as a string</remarks>
     <Browsable(False)> _
-    Default Public Overloads ReadOnly Property Labels(ByVal Index As Integer) As Label
+    Default Public Overloads ReadOnly Property Item(ByVal Index As Integer) As Label
         Get
             ' Lookup by collection index. The String overload below looks a label up by its octal
             ' text instead.
@@ -141,7 +141,7 @@ Public MustInherit Class BaseChannel
     ''' <returns>LabelData for the range selected</returns>
     ''' <remarks>Will not overload if an integer value is given</remarks>
     <Browsable(False)> _
-    Default Public Overloads ReadOnly Property Labels(ByVal Octal As String) As Label
+    Default Public Overloads ReadOnly Property Item(ByVal Octal As String) As Label
         Get
             Return _LabelCollection(Octal)
         End Get

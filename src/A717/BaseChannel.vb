@@ -73,7 +73,7 @@ Public MustInherit Class BaseChannel : Implements IDisposable
     End Property
 
     <System.ComponentModel.Browsable(False)> _
-    Default Public ReadOnly Property SubFrames(ByVal Index As SUBFRAME_TYPE) As SubFrame
+    Default Public ReadOnly Property Item(ByVal Index As SUBFRAME_TYPE) As SubFrame
         Get
             Return _SubFrameCollection(Index)
         End Get

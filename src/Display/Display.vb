@@ -341,9 +341,9 @@ Out:        Return Str & " (Invalid Parameters)"
                     SetRT = CType(p, M1553.RTEmulator.Set)
                     xmlwr.WriteAttributeString("type", PARAMETER_TYPE.OBJECT)
                     xmlwr.WriteString("0," & SetRT.RT.Channel.Number & "," & SetRT.RT.Number & "," & SetRT.Number)
-                Case TypeOf p Is PageGroup.Page
-                    Dim Page As PageGroup.Page
-                    Page = CType(p, PageGroup.Page)
+                Case TypeOf p Is Display.Page
+                    Dim Page As Display.Page
+                    Page = CType(p, Display.Page)
                     xmlwr.WriteAttributeString("type", PARAMETER_TYPE.OBJECT)
                     ' Pages are saved as "group number,page number" and page items by their number
                     ' alone; the action type decides how the text is resolved on load.

@@ -82,13 +82,13 @@ InActionError:
     Public Class GotoPage
         Inherits Base
         'Fields
-        Private _Page As Display.PageItem.Page
+        Private _Page As Display.Page
         'Accessors
-        Public Property Page() As Display.PageItem.Page
+        Public Property Page() As Display.Page
             Get
                 Return _Page
             End Get
-            Set(ByVal Value As Display.PageItem.Page)
+            Set(ByVal Value As Display.Page)
                 _Page = Value
             End Set
         End Property

@@ -100,7 +100,7 @@ Namespace Display.PageItem
         ''' </summary>
         Public ReadOnly Property PageLocation() As Point
             Get
-                If TypeOf _Parent Is IPage Then
+                If TypeOf _Parent Is Display.Page Then
                     Return _Location
                 Else
                     Return New Point(_Parent.PageLocation.X + _Location.X, _Parent.PageLocation.Y + _Location.Y)
@@ -202,14 +202,14 @@ Namespace Display.PageItem
         ''' Needs a Page somewhere up the parent chain. If the chain reaches Nothing, the next
         ''' i.Parent call throws.
         ''' </summary>
-        Public Overridable ReadOnly Property Page() As PageItem.Page
+        Public Overridable ReadOnly Property Page() As Display.Page
             Get
                 Dim i As IContainer
                 i = _Parent
-                Do Until TypeOf i Is PageItem.Page
+                Do Until TypeOf i Is Display.Page
                     i = i.Parent
                 Loop
-                Return CType(i, PageItem.Page)
+                Return CType(i, Display.Page)
             End Get
         End Property
         Public Property TabStop() As Boolean
@@ -250,7 +250,7 @@ Namespace Display.PageItem
                 Dim i As Integer = 0
                 Dim oTempParent As Base
                 oTempParent = Me
-                Do Until TypeOf oTempParent.Parent Is PageItem.Page
+                Do Until TypeOf oTempParent.Parent Is Display.Page
                     oTempParent = CType(oTempParent.Parent, Base)
                     i += 1
                 Loop

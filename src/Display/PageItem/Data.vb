@@ -14,7 +14,7 @@ Namespace Display.PageItem
             End Get
         End Property
 
-        Public Overrides ReadOnly Property Page() As a
+        Public Overrides ReadOnly Property Page() As Display.Page
             Get
                 Return MyBase.Page
             End Get
@@ -42,7 +42,7 @@ Namespace Display.PageItem
                 End If
 
                 'If the parent is the page const
-                If TypeOf _Parent Is a Then
+                If TypeOf _Parent Is Display.Page Then
                     Return _Location
                 Else
                     Return New Point(_Parent.PageLocation.X + _Location.X, _Parent.PageLocation.Y + _Location.Y)

@@ -33,7 +33,7 @@ Public Class BusController
         End Get
     End Property
     <Browsable(False)> _
-    Default Public ReadOnly Property Sets(ByVal Index As Integer) As [Set]
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As [Set]
         Get
             ' Returns Nothing when there is no set collection.
             If Not Me._SetCollection Is Nothing Then

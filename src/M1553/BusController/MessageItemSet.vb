@@ -423,7 +423,7 @@ Namespace M1553.BusController
         ''' <remarks>The valueof index can be obtained from a valid Set's item.Count value.</remarks>
 
         <Browsable(False)>
-        Default Public ReadOnly Property MinorCycles(ByVal Index As Integer) As MinorCycle
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As MinorCycle
             Get
                 Return _MinorCycleCollection(Index)
             End Get

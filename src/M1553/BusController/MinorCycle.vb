@@ -57,7 +57,7 @@ Public Class MinorCycle
         End Get
     End Property
     <Browsable(False)> _
-    Default Public ReadOnly Property SequenceItems(ByVal Index As Integer) As SequenceItem
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As SequenceItem
         Get
             Return Me._SequenceItemCollection(Index)
         End Get

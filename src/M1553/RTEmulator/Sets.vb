@@ -232,7 +232,7 @@ Namespace M1553.RTEmulator
         Public Function Add(Optional ByVal Name As String = "") As [Set]
 
             'Create the set object
-            Dim x As New RTEmulator.Set(_RT, Name)
+            Dim x As New [Set](_RT, Name)
 
             'Add the set to our array list
             _ArrayList.Add(x)
@@ -286,7 +286,7 @@ Namespace M1553.RTEmulator
             End If
         End Function
 
-        Public Function IndexOf(ByRef se As RTEmulator.Set) As Integer
+        Public Function IndexOf(ByRef se As [Set]) As Integer
             IndexOf = _ArrayList.IndexOf(se)
         End Function
 #End Region
@@ -488,7 +488,7 @@ Namespace M1553.RTEmulator
             End If
 
             'Work out which set to make active
-            Dim s As RTEmulator.Set
+            Dim s As [Set]
 
             'First, turn the current active one off
             For Each s In _RT.EmulationSets

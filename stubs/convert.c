@@ -1,0 +1,1 @@
+/* convert.dll replacement (placeholder) */

@@ -1,0 +1,1 @@
+/* soar.dll stand-in (placeholder) */
