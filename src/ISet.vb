@@ -8,6 +8,7 @@ Public Interface ISet
     Property Comment() As String
     ReadOnly Property Active() As Boolean
     ReadOnly Property BusType() As BUS_TYPE
+    ReadOnly Property XMLRepresentation() As String
 
     Function MakeActive() As Integer
     Sub SaveValues()

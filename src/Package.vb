@@ -128,7 +128,7 @@ Public Class Package
 
     Default Public ReadOnly Property PageGroup(ByVal Index As Integer) As Display.PageGroup
         Get
-            Return _PageGroups.Item(Index)
+            Return _PageGroups(Index)
         End Get
     End Property
 
@@ -780,10 +780,10 @@ Err_Handler:
                                 If LabelDef.Item("SSM") <> "" Then
                                     SSMValues = LabelDef.Item("SSM").split(";")
 
-                                    If SSMValues.Length > 0 Then If SSMValues(0) <> "" Then LabelEnable(CType(0, A429.SSM_VALUES)) = SSMValues(0) Else LabelEnable(CType(0, A429.SSM_VALUES)) = ""
-                                    If SSMValues.Length > 1 Then If SSMValues(1) <> "" Then LabelEnable(CType(1, A429.SSM_VALUES)) = SSMValues(1) Else LabelEnable(CType(1, A429.SSM_VALUES)) = ""
-                                    If SSMValues.Length > 2 Then If SSMValues(2) <> "" Then LabelEnable(CType(2, A429.SSM_VALUES)) = SSMValues(2) Else LabelEnable(CType(2, A429.SSM_VALUES)) = ""
-                                    If SSMValues.Length > 3 Then If SSMValues(3) <> "" Then LabelEnable(CType(3, A429.SSM_VALUES)) = SSMValues(3) Else LabelEnable(CType(3, A429.SSM_VALUES)) = ""
+                                    If SSMValues.Length > 0 Then If SSMValues(0) <> "" Then LabelEnable.SSMName(CType(0, A429.SSM_VALUES)) = SSMValues(0) Else LabelEnable.SSMName(CType(0, A429.SSM_VALUES)) = ""
+                                    If SSMValues.Length > 1 Then If SSMValues(1) <> "" Then LabelEnable.SSMName(CType(1, A429.SSM_VALUES)) = SSMValues(1) Else LabelEnable.SSMName(CType(1, A429.SSM_VALUES)) = ""
+                                    If SSMValues.Length > 2 Then If SSMValues(2) <> "" Then LabelEnable.SSMName(CType(2, A429.SSM_VALUES)) = SSMValues(2) Else LabelEnable.SSMName(CType(2, A429.SSM_VALUES)) = ""
+                                    If SSMValues.Length > 3 Then If SSMValues(3) <> "" Then LabelEnable.SSMName(CType(3, A429.SSM_VALUES)) = SSMValues(3) Else LabelEnable.SSMName(CType(3, A429.SSM_VALUES)) = ""
 
                                 End If
                             End With
@@ -1493,7 +1493,7 @@ Err_Handler:
                                         MsgSA = _Package.GetRow(Zeus_Data.Global.TABLENAME.M_1553_SUBADDR, CLng(RTEMMsg.Item("MsgID")))
 
                                         SubAddr = MsgSA.Item("SubAddress")
-                                        RTEMGenericMsg = RTEMGenericSet.Messages(SubAddr)
+                                        RTEMGenericMsg = RTEMGenericSet.Messages(SubAddr Mod 31)
                                         If SubAddr = 0 Or SubAddr = 31 Then
                                             DataChildren = _Package.GetChildRows(Zeus_Data.Global.TABLENAME.M_RTEMMESSAGE, Zeus_Data.Global.TABLENAME.M_RTEMMESSAGEITEM, CLng(RTEMMsg.Item("ID")), "")
                                             If Not DataChildren Is Nothing Then
@@ -1730,7 +1730,7 @@ Err_Handler:
 
                                                                 'Set the data binding
                                                                 RxLabelEnable = Label429.DataItems(CStr(Label.Item("ID")))
-                                                                DI = RxLabelEnable(_SDI)
+                                                                DI = RxLabelEnable.Value(_SDI)
                                                             End If
                                                         End If
                                                     End If
@@ -1802,7 +1802,7 @@ Err_Handler:
                                                                             RTNo = _Package.GetRows(Zeus_Data.Global.TABLENAME.M_1553_XMIT_RT_DEFINITION, "TransmissionDefID = " & CLng(Mid(ActionParam, 1, InStr(ActionParam, ",") - 1)), "")
                                                                             If RTNo.Length > 0 And _HW.M1553_Channels.Count > 0 Then TxSA = _HW.M1553_Channels(0).BusController(CInt(SequenceNo.Item("Index")))
                                                                         ElseIf _HW.A429_TxChannels.Count > RTNo(0).Item("ChannelNo") Then
-                                                                            TxSA = _HW.A429_TxChannels(CInt(RTNo(0).Item("ChannelNo")))(CInt(SequenceNo.Item("Index")))
+                                                                            TxSA = _HW.A429_TxChannels(CInt(RTNo(0).Item("ChannelNo"))).Sets(CInt(SequenceNo.Item("Index")))
                                                                         End If
 
                                                                         'This command now has a suitable target
@@ -1882,8 +1882,8 @@ Err_Handler:
     Private _FunctionCollection As DorbeRen.DEVICE.FunctionCollection
 
     Private _XMLVersion As Double = 0
-    Private _BackupFileName As String = Mid(System.Reflection.Assembly.GetExecutingAssembly.CodeBase, 9, InStrRev(System.Reflection.Assembly.GetExecutingAssembly.CodeBase, "/") - 8) & "~backup.tmp"    'The name of the backup file that is used to compare open file with the last configuration saved to disk
-    Private _TempFileName As String = Mid(System.Reflection.Assembly.GetExecutingAssembly.CodeBase, 9, InStrRev(System.Reflection.Assembly.GetExecutingAssembly.CodeBase, "/") - 8) & "~temp.tmp"
+    Private _BackupFileName As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location), "~backup.tmp")    'The name of the backup file that is used to compare open file with the last configuration saved to disk
+    Private _TempFileName As String = System.IO.Path.Combine(System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location), "~temp.tmp")
     Private _Package As Zeus_Data.Package = New Zeus_Data.Package("Default")
 #End Region
 

@@ -24,6 +24,13 @@ Public Enum BUS_TYPE As Byte
     NONE = &HFF
 End Enum
 
+''' <summary>Channel type attribute in the package file, the BUS_TYPE values</summary>
+Public Enum PANEL_CHANNEL_TYPES As Byte
+    MILSTD1553
+    ARINC429
+    ARINC717
+End Enum
+
 ''' <summary>Used by delegates who wish to attach an event that gets fired when a ZCU is connected or disconnected</summary>
 Public Delegate Sub FuncNotify(ByVal [Function] As Short, ByVal Index As Integer, ByVal Data As UInt32)
 

@@ -19,7 +19,7 @@ Public Class [Set]
     Private _MinorCycleCollection As MinorCycleCollection
     Private _TransmitItemCollection As TransmitItemCollection
     Private _Comment As String
-    Private _SavedMinorCyclePeriod As Integer
+    Private _SavedMinorCyclePeriod As Double
     Private _SavedInterwordGap As Integer
     Private _SavedHardwareControlledParity As Boolean
     Private _SavedParity As PARITY
@@ -115,7 +115,7 @@ Public Class [Set]
     <System.ComponentModel.BrowsableAttribute(False)> _
     Public ReadOnly Property MinorCycles(ByVal Index As Integer) As MinorCycle
         Get
-            Return _MinorCycleCollection.Item(Index)
+            Return _MinorCycleCollection(Index)
         End Get
     End Property
 
@@ -128,13 +128,13 @@ Public Class [Set]
 
     Public ReadOnly Property TransmitItems(ByVal Index As Integer) As TransmitItem
         Get
-            Return _TransmitItemCollection.Item(Index)
+            Return _TransmitItemCollection.TransmitItem(Index)
         End Get
     End Property
 
     Public ReadOnly Property TransmitItems(ByVal LabelNumber As Integer, ByVal SDI As SDI_VALUES) As TransmitItem
         Get
-            Return _TransmitItemCollection(LabelNumber, SDI)
+            Return _TransmitItemCollection.TransmitItem(LabelNumber, SDI)
         End Get
     End Property
 
@@ -152,7 +152,7 @@ Public Class [Set]
     End Property
 #End Region
 
-    Friend ReadOnly Property XMLRepresentation() As String
+    Friend ReadOnly Property XMLRepresentation() As String Implements ISet.XMLRepresentation
         Get
             ' Channel number and set index after a leading 1. For example, channel 2, set 0 gives
             ' "1,2,0".
@@ -187,7 +187,7 @@ Public Class [Set]
         _Active = True
     End Function
     Public Function SetValue(ByVal LabelNumber As Integer, ByVal SDI As SDI_VALUES, ByVal DataItem As DataItem, ByVal Value As String) As Integer
-        Dim TransmitItem As TransmitItem = _TransmitItemCollection.Item(LabelNumber, SDI)
+        Dim TransmitItem As TransmitItem = _TransmitItemCollection.TransmitItem(LabelNumber, SDI)
         If TransmitItem IsNot Nothing Then
             ' Keeps the item's current SSM and parity. Returns -1 when no transmit item matches.
             SetValue = TransmitItem.SetValue(DataItem, Value, TransmitItem.SSM, TransmitItem.Parity)
@@ -196,7 +196,7 @@ Public Class [Set]
         End If
     End Function
     Public Function SetValue(ByVal Index As Integer, ByVal DataItem As DataItem, ByVal Value As String) As Integer
-        Dim TransmitItem As TransmitItem = _TransmitItemCollection.Item(Index)
+        Dim TransmitItem As TransmitItem = _TransmitItemCollection.TransmitItem(Index)
         If TransmitItem IsNot Nothing Then
             SetValue = TransmitItem.SetValue(DataItem, Value, TransmitItem.SSM, TransmitItem.Parity)
         Else
@@ -204,7 +204,7 @@ Public Class [Set]
         End If
     End Function
     Public Function SetValue(ByVal LabelNumber As Integer, ByVal SDI As SDI_VALUES, ByVal RawValue As Integer) As Integer
-        Dim TransmitItem As TransmitItem = _TransmitItemCollection.Item(LabelNumber, SDI)
+        Dim TransmitItem As TransmitItem = _TransmitItemCollection.TransmitItem(LabelNumber, SDI)
         If TransmitItem IsNot Nothing Then
             SetValue = TransmitItem.SetValue(RawValue, TransmitItem.SSM, TransmitItem.Parity)
         Else
@@ -212,7 +212,7 @@ Public Class [Set]
         End If
     End Function
     Public Function SetValue(ByVal Index As Integer, ByVal RawValue As Integer) As Integer
-        Dim TransmitItem As TransmitItem = _TransmitItemCollection.Item(Index)
+        Dim TransmitItem As TransmitItem = _TransmitItemCollection.TransmitItem(Index)
         If TransmitItem IsNot Nothing Then
             SetValue = TransmitItem.SetValue(RawValue, TransmitItem.SSM, TransmitItem.Parity)
         Else
@@ -263,7 +263,7 @@ Public Class [Set]
         _TxChannel.Sets.Remove(Me)
         ' _Active is still this set's flag after removal, so the first remaining set takes over.
         ' When none remain, no set is active. Later sets' Numbers drop by one.
-        If _Active And _TxChannel.Sets.Count > 0 Then _TxChannel.Item(0).MakeActive()
+        If _Active And _TxChannel.Sets.Count > 0 Then _TxChannel.Sets(0).MakeActive()
     End Sub
     ''' <summary>
     ''' Minor cycles are appended to any already present. Transmit items are not copied directly:
@@ -442,7 +442,7 @@ Public Class [Set]
                         Case "active"
                             If CBool(.ReadString) Then MakeActive()
                         Case "minorcycleperiod"
-                            _MinorCyclePeriod = CInt(.ReadString)
+                            _MinorCyclePeriod = CDbl(.ReadString)
                         Case "interwordgap"
                             _InterwordGap = CInt(.ReadString)
                         Case "parity"

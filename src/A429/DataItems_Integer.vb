@@ -72,12 +72,12 @@ Public Class DataSource
                                     Else
                                         di = CType(CType(_Message, BaseLabel), Label)
                                     End If
-                                    If di(CType(CType(_Message, BaseLabel), BaseLabel).SSM) = "" Then
+                                    If di.SSMName(CType(CType(_Message, BaseLabel), BaseLabel).SSM) = "" Then
                                         ' When the label has no text for this SSM, the enum member
                                         ' name is shown with its first four characters dropped.
                                         Return Mid$(CType(CType(_Message, BaseLabel), BaseLabel).SSM.ToString(), 5)
                                     Else
-                                        Return di(CType(.SSM, SSM_VALUES))
+                                        Return di.SSMName(CType(.SSM, SSM_VALUES))
                                     End If
                             End Select
                         End If
@@ -168,11 +168,11 @@ Public Class DataSource
                         MaxDisplayValue = "4294967295"
                     Case A429.DataSource.DISPLAY_TYPE.SSM
                         MinValue = 0
-                        MinDisplayValue = CType(_Message, Label)(CType(0, SSM_VALUES))
+                        MinDisplayValue = CType(_Message, Label).SSMName(CType(0, SSM_VALUES))
                         ' The SSM field is treated as taking the four values 0 to 3; the display
                         ' ends use the label's text for those values.
                         MaxValue = 3
-                        MaxDisplayValue = CType(_Message, Label)(CType(3, SSM_VALUES))
+                        MaxDisplayValue = CType(_Message, Label).SSMName(CType(3, SSM_VALUES))
                 End Select
         End Select
     End Sub
@@ -345,8 +345,8 @@ Public Class DataItemCollection
             .MSBPos = MSBPos
             .SignPos = SignPos
             .Length = Length
-            .MSBWeight = MSBWeight
             .ConversionType = ConvType
+            .MSBWeight = MSBWeight
             .Precision = Precision
             .Units = Units
             .EnumText = EnumText
@@ -547,8 +547,8 @@ Public Class DataItem
             Me.MSBPos = .MSBPos
             Me.SignPos = .SignPos
             Me.Length = .Length
-            Me.MSBWeight = .MSBWeight
             Me.ConversionType = .ConversionType
+            Me.MSBWeight = .MSBWeight
             Me.Precision = .Precision
             Me.Units = .Units
             Me.Comment = .Comment

@@ -85,7 +85,7 @@ Namespace A429
         Return _DataItems
       End Get
       Set(ByVal Collection As DataItemCollection)
-        Collection = _DataItems
+        _DataItems = Collection
       End Set
     End Property
     Public ReadOnly Property DataItems(ByVal Index As Integer) As DataItem
@@ -115,7 +115,7 @@ Namespace A429
         Return _SDILabelCollection
       End Get
       Set(ByVal Collection As SDILabelCollection)
-        Collection = _SDILabelCollection
+        _SDILabelCollection = Collection
       End Set
     End Property
     Public ReadOnly Property SDILabels(ByVal Index As Integer) As SDILabel
@@ -533,7 +533,7 @@ Namespace A429
           For Each SDILabel As SDILabel In _SDILabelCollection
             If SDILabel.Raw <> DataItem._Value(CInt(SDILabel.SDI)).Raw Then
               With DataItem
-                ._Value(CInt(SDILabel.SDI))._Raw = _Raw
+                ._Value(CInt(SDILabel.SDI))._Raw = SDILabel.Raw
                 RetVal = CONVERT.WCV_Decode(DataItem.ConversionType, Conv, ._Value(CInt(SDILabel.SDI))._DisplayValue, SDILabel.Raw)
                 If (RetVal <> 0) Then
                   ._Value(CInt(SDILabel.SDI))._DisplayValue = "!ERROR!"

@@ -38,7 +38,7 @@ Public Class MinorCycle
             ' Every item is taken to have the first item's transmit time. For example, 4 items at
             ' 0.5 give 2.0. An empty cycle gives 0.
             If _SequenceItemCollection.Count > 0 Then
-                Return _SequenceItemCollection.Count * _SequenceItemCollection.Item(0).TransmitItem.TransmitTime
+                Return _SequenceItemCollection.Count * _SequenceItemCollection(0).TransmitItem.TransmitTime
             Else
                 Return 0.0
             End If
@@ -55,7 +55,7 @@ Public Class MinorCycle
     <BrowsableAttribute(False)> _
     Public ReadOnly Property SequenceItems(ByVal Index As Integer) As SequenceItem
         Get
-            Return _SequenceItemCollection.Item(Index)
+            Return _SequenceItemCollection(Index)
         End Get
     End Property
 

@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On
-Imports Zeus_Data.Database
+Imports DorbeRen.HW_DLLS.SOAR, DorbeRen.HW_DLLS.CONVERT
 Imports DorbeRen.HW_DLLS
 Imports System.Xml
 

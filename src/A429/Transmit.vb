@@ -364,7 +364,7 @@ Namespace A429
             With xmlrd
 
                 'label
-                _Label = _Set._TxChannel.Label(CInt(.GetAttribute("label")))
+                _Label = _Set._TxChannel.Labels(CInt(.GetAttribute("label")))
 
                 'and values
                 If .IsEmptyElement = False Then

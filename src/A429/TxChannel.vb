@@ -197,7 +197,7 @@ Namespace A429
 
             ' Returns 0 without touching the hardware when there is no device or active set, or
             ' when this channel number is beyond the device's transmit channel count.
-            If _HW.ActiveDevice Is Nothing Or _SetCollection.ActiveSet Is Nothing Or Number >= _HW.ActiveDevice.A429TxChannelCount Then Exit Function
+            If _HW.ActiveDevice Is Nothing OrElse _SetCollection.ActiveSet Is Nothing OrElse Number >= _HW.ActiveDevice.A429TxChannelCount Then Exit Function
 
             ' A disabled channel still gets its sets blanked here, so a load can never leave stale
             ' words being transmitted.
@@ -256,7 +256,7 @@ Namespace A429
                     Params.channel_speed = CType(BusSpeed, Byte)
                     ' Scales the percentage amplitude: 100 gives 212.5 and 60 gives 127.5.
                     Params.output_amplitude = (Amplitude / 10) * 21.25
-                    Params.minor_cycle_period = s.MinorCyclePeriod
+                    Params.minor_cycle_period = s.MinorCyclePeriod / _HW.ActiveDevice.A429_MCP_GRANULARITY
                     Params.set_flags = 0
                     ' The hardware flag has the opposite sense to HardwareControlledParity.
                     Params.parity_control = Not s.HardwareControlledParity

@@ -145,14 +145,14 @@ Public Class TxChannelCollection : Implements IEnumerable
     End Sub
 
     Public Sub ResetCounters()
-        Dim c As RxChannel
+        Dim c As TxChannel
         For Each c In Me
             c.ResetCounters()
         Next
     End Sub
 
     Public Sub Reinitialise()
-        Dim c As RxChannel
+        Dim c As TxChannel
         For Each c In Me
             c.Reinitialise()
         Next

@@ -302,10 +302,10 @@ Namespace A717
             ' values are just stored, and LoadChannel sends them later.
             If _HW.State = HW_STATE.TEST_RUNNING Or Force Then
                 SoarParams = New HW_DLLS.SOAR.AF_A717RxParams
-                SoarParams.barker_code1 = Convert.ToUInt16(BarkerCodes(0))
-                SoarParams.barker_code2 = Convert.ToUInt16(BarkerCodes(1))
-                SoarParams.barker_code3 = Convert.ToUInt16(BarkerCodes(2))
-                SoarParams.barker_code4 = Convert.ToUInt16(BarkerCodes(3))
+                SoarParams.barker_code1 = System.Convert.ToUInt16(BarkerCodes(0))
+                SoarParams.barker_code2 = System.Convert.ToUInt16(BarkerCodes(1))
+                SoarParams.barker_code3 = System.Convert.ToUInt16(BarkerCodes(2))
+                SoarParams.barker_code4 = System.Convert.ToUInt16(BarkerCodes(3))
                 SoarParams.word_rate = CByte(WordRate)
                 SoarParams.sync_policy = SyncPolicy
                 ErrorCode = DorbeRen.HW_DLLS.SOAR.WAF_A717RxChannelParams(_HW.GetActiveHandle(False), Me.Number, SoarParams)
@@ -342,10 +342,10 @@ Namespace A717
             ' (0). A setup with more channels than the card can handle still loads.
             If Number >= _HW.ActiveDevice.A717RxChannelCount Then Return 0
             Dim SoarParams As HW_DLLS.SOAR.AF_A717RxParams = New HW_DLLS.SOAR.AF_A717RxParams
-            SoarParams.barker_code1 = Convert.ToUInt16(_BarkerCodes(0))
-            SoarParams.barker_code2 = Convert.ToUInt16(_BarkerCodes(1))
-            SoarParams.barker_code3 = Convert.ToUInt16(_BarkerCodes(2))
-            SoarParams.barker_code4 = Convert.ToUInt16(_BarkerCodes(3))
+            SoarParams.barker_code1 = System.Convert.ToUInt16(_BarkerCodes(0))
+            SoarParams.barker_code2 = System.Convert.ToUInt16(_BarkerCodes(1))
+            SoarParams.barker_code3 = System.Convert.ToUInt16(_BarkerCodes(2))
+            SoarParams.barker_code4 = System.Convert.ToUInt16(_BarkerCodes(3))
             SoarParams.word_rate = CByte(_WordRate)
             SoarParams.sync_policy = _SyncPolicy
             ' Sends the cached values as they stand. They are not checked or cleared here the way

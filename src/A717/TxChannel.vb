@@ -515,7 +515,7 @@ Namespace A717
             ' word index sent to the card.
             For mSubFrame As Integer = 0 To 3
                 For mWord As Integer = 0 To (_Set.Channel.SubFrameSize - 1)
-                    _TransmitItems.Add(New TransmitItem(_Set, _Set.Channel(mSubFrame)(mWord), RawVal))
+                    _TransmitItems.Add(New TransmitItem(_Set, _Set.Channel.Words(mSubFrame, mWord), RawVal))
                     RawVal += 1
                 Next
             Next

@@ -53,7 +53,7 @@ Public Class TxSubFrame
     ''' <value>SequenceItem.</value>
     ''' <remarks></remarks>
     <Browsable(False)> _
-    Public ReadOnly Property SequenceItems(ByVal Index As Integer) As SequenceItem
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As SequenceItem
         Get
             ' Returns Nothing for an index at or beyond Count.
             If Index < _SequenceItemCollection.Count Then

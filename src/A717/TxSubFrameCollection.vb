@@ -110,6 +110,13 @@ Public Class TxSubFrameCollection
         Return New SetEnumerator(Me)
     End Function
 
+    ''' <summary>
+    ''' The four subframes stay as they are; their sequence items are resized by the caller after
+    ''' it has read the barker code from the old ones.
+    ''' </summary>
+    Public Sub Resize(Optional ByVal Refreshable As Boolean = False)
+    End Sub
+
     Public Function IndexOf(ByRef sf As TxSubFrame) As Integer
 
         Dim i As Integer

@@ -474,11 +474,11 @@ Public Class Word
     ''' <value>DataItem.</value>
     ''' <remarks></remarks>
     <Browsable(False)> _
-    Public ReadOnly Property DataItems(ByVal Index As Integer) As DataItem
+    Default Public ReadOnly Property Item(ByVal Index As Integer) As DataItem
         Get
             ' An out-of-range index or an unknown ID returns Nothing instead of throwing.
             Try
-                Return _DataItems.Item(Index)
+                Return _DataItems.DataItem(Index)
             Catch ex As Exception
                 Return Nothing
             End Try
@@ -486,10 +486,10 @@ Public Class Word
     End Property
 
     <Browsable(False)> _
-    Public ReadOnly Property DataItems(ByVal ID As String) As DataItem
+    Default Public ReadOnly Property Item(ByVal ID As String) As DataItem
         Get
             Try
-                Return _DataItems.Item(ID)
+                Return _DataItems.DataItem(ID)
             Catch ex As Exception
                 Return Nothing
             End Try

@@ -175,12 +175,12 @@ Public Class [Function]
 
         For nParam = 0 To Words.Length - 1
             If Data(nParam) <> "" Then
-                w = Convert.ToUInt32(0)
+                w = System.Convert.ToUInt32(0)
                 DorbeRen.Data.Convert.Encode(DataItem.ConversionType, Data(nParam), w)
                 ' Encoded words must fit in Int32, since Convert.ToInt32 throws OverflowException
                 ' above &H7FFFFFFF. The shift drops the low 8 bits, e.g. &H00123456 becomes
                 ' &H1234.
-                Words(nWordCount) = Convert.ToInt32(w) >> 8
+                Words(nWordCount) = System.Convert.ToInt32(w) >> 8
                 nWordCount += 1
             End If
         Next
@@ -205,7 +205,7 @@ Public Class [Function]
 
     Friend Sub OnFuncNotify(ByVal Index As Integer, ByVal Word As UInt32)
         ' Widening to Int64 keeps words above &H7FFFFFFF positive.
-        RaiseEvent FuncNotify(Me, Index, Convert.ToInt64(Word))
+        RaiseEvent FuncNotify(Me, Index, System.Convert.ToInt64(Word))
     End Sub
 End Class
 
@@ -985,13 +985,13 @@ Public Class Device
 
         Select Case CounterType
             Case COUNTER_TYPE.BUFFER_OVER_FLOW
-                Return Convert.ToInt64(nBuffOverflows)
+                Return System.Convert.ToInt64(nBuffOverflows)
             Case COUNTER_TYPE.COMS_ERROR
-                Return Convert.ToInt64(nComsErrors)
+                Return System.Convert.ToInt64(nComsErrors)
             Case COUNTER_TYPE.MESSAGES
-                Return Convert.ToInt64(nMsgs)
+                Return System.Convert.ToInt64(nMsgs)
             Case COUNTER_TYPE.TIME_TICKS
-                Return Convert.ToInt64(nTimeTicks)
+                Return System.Convert.ToInt64(nTimeTicks)
         End Select
     End Function
 

@@ -2,7 +2,7 @@ Namespace Display
 Public Class PageItemCollection
     Implements IEnumerable
 
-    Private _Container As System.ComponentModel.IContainer
+    Private _Container As IContainer
     Friend _ArrayList As New ArrayList
 
 
@@ -61,7 +61,7 @@ Public Class PageItemCollection
         End Get
     End Property
 
-    Public Sub New(ByRef Container As System.ComponentModel.IContainer)
+    Public Sub New(ByRef Container As IContainer)
         _Container = Container
     End Sub
 

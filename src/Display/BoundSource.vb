@@ -204,7 +204,7 @@ Namespace Display
                     Dim M1553Source As M1553.DataSource = CType(DataSource, M1553.DataSource)
                     If DataWords.Message.MessageType = M1553.MESSAGE_TYPE.MODE Then
                         Dim ModeMessage As M1553.ModeMessage = CType(DataWords.Message, M1553.ModeMessage)
-                        retString += ModeMessage.RT.Channel.Number & "," & ModeMessage.RT.Number & "," & ModeMessage.MessageType & "," & ModeMessage.ModeCode & "," & DataSourceFormat
+                        retString += ModeMessage.RT.Channel.Number & "," & ModeMessage.RT.Number & "," & ModeMessage.MessageType & "," & ModeMessage.ModeCode & "," & M1553Source.WordNumber & "," & DataSourceFormat
                     Else
                         retString += DataWords.Message.RT.Channel.Number & "," & DataWords.Message.RT.Number & "," & DataWords.Message.MessageType & "," & DataWords.Message.SubAddress & "," & M1553Source.WordNumber & "," & DataSourceFormat
                     End If
@@ -236,34 +236,34 @@ Namespace Display
                 Select Case str(0)
                     Case Data.DATASOURCE_TYPE.A429_DATAITEM
                         ' Any flow other than RX is read as a transmit channel.
-                        If str(1) = A429.DIRECTION.RX Then
+                        If str(1) = FLOW_TYPE.RX Then
                             ' str(4) is the data item number and str(5) is the SDI, matching the
                             ' order written for A429 data items.
-                            DataSource = HW.A429_RxChannels(str(2)).Label(str(3)).DataItem(str(4), str(5))
+                            DataSource = HW.A429_RxChannels(str(2)).Labels(CInt(str(3))).DataItems(CInt(str(4))).Value(str(5))
                         Else
-                            DataSource = HW.A429_TxChannels(str(2)).Label(str(3)).DataItem(str(4), str(5))
+                            DataSource = HW.A429_TxChannels(str(2)).Labels(CInt(str(3))).DataItems(CInt(str(4))).Value(str(5))
                         End If
                     Case Data.DATASOURCE_TYPE.A429_LABEL
-                        If str(1) = A429.DIRECTION.RX Then
-                            DataSource = HW.A429_RxChannels(str(2)).Label(str(3)).Value
+                        If str(1) = FLOW_TYPE.RX Then
+                            DataSource = HW.A429_RxChannels(str(2)).Labels(CInt(str(3))).Value
                         Else
-                            DataSource = HW.A429_TxChannels(str(2)).Label(str(3)).Value
+                            DataSource = HW.A429_TxChannels(str(2)).Labels(CInt(str(3))).Value
                         End If
                         ' Only the label, word, data word and message types carry a format field.
                         ' For the data item types, DataSourceFormat keeps whatever value the
                         ' caller passed in.
                         DataSourceFormat = CByte(str(4))
                     Case Data.DATASOURCE_TYPE.A717_DATAITEM
-                        If str(1) = A717.DIRECTION.RX Then
-                            DataSource = HW.A717_RxChannels(str(2)).Word(str(3), str(4)).DataItem(str(5)).Value
+                        If str(1) = FLOW_TYPE.RX Then
+                            DataSource = HW.A717_RxChannels(str(2)).Words(str(3), str(4)).DataItems(CInt(str(5))).Value
                         Else
-                            DataSource = HW.A717_TxChannels(str(2)).Word(str(3), str(4)).DataItem(str(5)).Value
+                            DataSource = HW.A717_TxChannels(str(2)).Words(str(3), str(4)).DataItems(CInt(str(5))).Value
                         End If
                     Case Data.DATASOURCE_TYPE.A717_WORD
-                        If str(1) = A717.DIRECTION.RX Then
-                            DataSource = HW.A717_RxChannels(str(2)).Word(str(3), str(4)).Value
+                        If str(1) = FLOW_TYPE.RX Then
+                            DataSource = HW.A717_RxChannels(str(2)).Words(str(3), str(4)).Value
                         Else
-                            DataSource = HW.A717_TxChannels(str(2)).Word(str(3), str(4)).Value
+                            DataSource = HW.A717_TxChannels(str(2)).Words(str(3), str(4)).Value
                         End If
                         DataSourceFormat = CByte(str(5))
                     Case Data.DATASOURCE_TYPE.M1553_DATAITEM
@@ -271,22 +271,22 @@ Namespace Display
                         ' str(3) is the message type and str(4) is the sub-address or mode code. A
                         ' message type not listed here leaves DataSource as the caller passed it.
                         Select Case t
-                            Case M1553.MESSAGE_TYPE.RT_RX_BROADCAST
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).MessagesReceive(str(4)).DataItem(str(5)).Value
-                            Case M1553.MESSAGE_TYPE.RT_TX
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).MessagesTransmit(str(4)).DataItem(str(5)).Value
+                            Case M1553.MESSAGE_TYPE.RX
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).RxMessages(str(4)).DataItems(CInt(str(5))).Value
+                            Case M1553.MESSAGE_TYPE.TX
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).TxMessages(str(4)).DataItems(CInt(str(5))).Value
                             Case M1553.MESSAGE_TYPE.MODE
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).ModeMessage(CInt(str(4))).DataItem(str(5)).Value
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).ModeMessages(CInt(str(4))).DataItems(CInt(str(5))).Value
                         End Select
                     Case Data.DATASOURCE_TYPE.M1553_DATAWORD
                         Dim t As String = str(3)
                         Select Case t
-                            Case M1553.MESSAGE_TYPE.RT_RX_BROADCAST
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).MessagesReceive(str(4)).DataWords.WordValue(str(5))
-                            Case M1553.MESSAGE_TYPE.RT_TX
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).MessagesTransmit(str(4)).DataWords.WordValue(str(5))
+                            Case M1553.MESSAGE_TYPE.RX
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).RxMessages(str(4)).DataWords.WordValue(str(5))
+                            Case M1553.MESSAGE_TYPE.TX
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).TxMessages(str(4)).DataWords.WordValue(str(5))
                             Case M1553.MESSAGE_TYPE.MODE
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).ModeMessage(CInt(str(4))).DataWords.WordValue(str(5))
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).ModeMessages(CInt(str(4))).DataWords.WordValue(str(5))
                         End Select
                         ' This is the seventh field, so a string with fewer fields ends in the
                         ' Catch.
@@ -294,12 +294,12 @@ Namespace Display
                     Case Data.DATASOURCE_TYPE.M1553_MESSAGE
                         Dim t As String = str(3)
                         Select Case t
-                            Case M1553.MESSAGE_TYPE.RT_RX_BROADCAST
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).MessagesReceive(str(4)).Value
-                            Case M1553.MESSAGE_TYPE.RT_TX
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).MessagesTransmit(str(4)).Value
+                            Case M1553.MESSAGE_TYPE.RX
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).RxMessages(str(4)).Value
+                            Case M1553.MESSAGE_TYPE.TX
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).TxMessages(str(4)).Value
                             Case M1553.MESSAGE_TYPE.MODE
-                                DataSource = HW.M1553_Channels(str(1)).RT(str(2)).ModeMessage(CInt(str(4))).Value
+                                DataSource = HW.M1553_Channels(str(1)).RTs(str(2)).ModeMessages(CInt(str(4))).Value
                         End Select
                         DataSourceFormat = CByte(str(5))
 

@@ -368,11 +368,11 @@ Out:        Return Str & " (Invalid Parameters)"
             Select Case _Type
                 Case ACTION_TYPE.CHANGE_SET
                     Select Case XML(0)
-                        Case ActionItem.SET_TYPE.A429
-                            Return HW.A429_TxChannels(CInt(XML(1)))(CInt(XML(2)))
-                        Case ActionItem.SET_TYPE.A717
+                        Case BUS_TYPE.A429
+                            Return HW.A429_TxChannels(CInt(XML(1))).Sets(CInt(XML(2)))
+                        Case BUS_TYPE.A717
                             Return HW.A717_TxChannels(CInt(XML(1))).Sets(CInt(XML(2)))
-                        Case ActionItem.SET_TYPE.M1553
+                        Case BUS_TYPE.M1553
                             ' Remote terminal sets are saved with four fields
                             ' ("0,channel,rt,set"), bus controller sets with three; the field
                             ' count tells them apart.

@@ -132,7 +132,7 @@ Public Class Page
     ''' <summary>
     ''' A page has no parent container, so walking up from an item ends here.
     ''' </summary>
-    Public ReadOnly Property Parent() As IContainer
+    Public ReadOnly Property Parent() As IContainer Implements IContainer.Parent
         Get
             Return Nothing
         End Get
@@ -141,7 +141,7 @@ Public Class Page
     ''' <summary>
     ''' Lets code that walks up from an item reach its page through the same member name.
     ''' </summary>
-    Public ReadOnly Property Page() As Page
+    Public ReadOnly Property Page() As Page Implements IContainer.Page
         Get
             Return Me
         End Get
@@ -293,7 +293,7 @@ Public Class Page
         End Set
     End Property
 
-    Public Property BackColour() As System.Drawing.Color
+    Public Property BackColour() As System.Drawing.Color Implements IContainer.BackColour
         Get
             BackColour = _BackColour
         End Get
@@ -302,7 +302,7 @@ Public Class Page
         End Set
     End Property
 
-    Public Property ForeColour() As System.Drawing.Color
+    Public Property ForeColour() As System.Drawing.Color Implements IContainer.ForeColour
         Get
             ForeColour = _ForeColour
         End Get
@@ -321,7 +321,7 @@ Public Class Page
     End Property
 
 
-    Public Property [Font]() As System.Drawing.Font
+    Public Property [Font]() As System.Drawing.Font Implements IContainer.Font
         Get
             [Font] = _Font
         End Get
@@ -366,7 +366,7 @@ Public Class Page
 
     Public ReadOnly Property PageItem(ByVal Index As Integer) As DorbeRen.Display.PageItem.Base
         Get
-            Return _PageItems.Item(Index)
+            Return _PageItems(Index)
         End Get
     End Property
 
@@ -388,7 +388,7 @@ Public Class Page
         End Set
     End Property
 
-    Public ReadOnly Property PageLocation() As System.Drawing.Point
+    Public ReadOnly Property PageLocation() As System.Drawing.Point Implements IContainer.PageLocation
         Get
             Return New System.Drawing.Point(0, 0)
         End Get

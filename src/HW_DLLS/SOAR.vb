@@ -115,6 +115,7 @@ Friend Class SOAR
         AF_PROP_DOUBLE = 3
         AF_PROP_STRING = 4
         AF_PROP_INT = 5
+        AF_PROP_VALUE_ABSOLUTE = 2
         ''' <summary>
         ''' A type code carries its base type in the low byte plus AF_PROP_FLAG_ARRAY. An array of
         ''' doubles is &amp;H4003, and And AF_PROP_MASK gives back 3.
@@ -152,6 +153,12 @@ Friend Class SOAR
         AF_ERROR_ACTIVE_SET = &H80000016
         AF_ERROR_INVALID_CALLBACK = &H80000017
         AF_ERROR_NO_DEVICE_FOUND = &H80000050
+    End Enum
+
+    Public Const SOAR_OK As Integer = 0
+
+    Enum Errors
+        AF_WRN_USER_ABORT_PLAYBACK = &H40000001
     End Enum
 
 
@@ -1029,7 +1036,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
                 Marshal.DestroyStructure(d, GetType(AF_DevInfo))
                 ' Records sit back to back at Marshal.SizeOf intervals, 336 bytes each for this
                 ' layout.
-                d = New IntPtr(d.ToInt32 + Marshal.SizeOf(devs(i)))
+                d = IntPtr.Add(d, Marshal.SizeOf(devs(i)))
             Next
         End If
         Marshal.FreeCoTaskMem(p)
@@ -1276,7 +1283,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
             ' fDeleteOld is False because freshly allocated memory holds no earlier structure to
             ' release.
             Marshal.StructureToPtr(word_array(i), p, False)
-            p = New IntPtr(p.ToInt32 + wsize)
+            p = IntPtr.Add(p, wsize)
         Next
         Result = AF_A429TxSetWords(handle, channel, timingset, mem, use_raw, length)
         ' The block is freed as soon as the call returns, so the pointer is valid only for the
@@ -1412,7 +1419,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
         p = mem
         For i = 0 To length - 1
             Marshal.StructureToPtr(word_array(i), p, False)
-            p = New IntPtr(p.ToInt32 + wsize)
+            p = IntPtr.Add(p, wsize)
         Next
         Result = AF_A717TxSetWords(handle, channel, timingset, mem, use_raw, length)
         Marshal.FreeCoTaskMem(mem)
@@ -1436,7 +1443,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
             p = mem
             For i = 0 To length - 1
                 Marshal.StructureToPtr(sequence_array(i), p, False)
-                p = New IntPtr(p.ToInt32 + wsize)
+                p = IntPtr.Add(p, wsize)
             Next
             Result = AF_A717TxSetSequence(handle, channel, timingset, mem, length)
             Marshal.FreeCoTaskMem(mem)
@@ -1570,7 +1577,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
         p = mem
         For i = 0 To length - 1
             Marshal.StructureToPtr(dws(i), p, False)
-            p = New IntPtr(p.ToInt32 + wsize)
+            p = IntPtr.Add(p, wsize)
         Next
         Result = AF_1553BCUpdateDoubleWord(handle, channel, reference, index, mem)
         Marshal.FreeCoTaskMem(mem)
@@ -1638,7 +1645,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
         p = mem
         For i = 0 To length - 1
             Marshal.StructureToPtr(dws(i), p, False)
-            p = New IntPtr(p.ToInt32 + wsize)
+            p = IntPtr.Add(p, wsize)
         Next
         ' words is passed as given and is not compared with dws.Length; the block holds exactly
         ' dws.Length entries.
@@ -1673,7 +1680,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
         p = mem
         For i = 0 To length - 1
             Marshal.StructureToPtr(dws(i), p, False)
-            p = New IntPtr(p.ToInt32 + wsize)
+            p = IntPtr.Add(p, wsize)
         Next
         Result = AF_1553RTUpdateDoubleWord(handle, channel, rt, [set], sa, index, mem)
         Marshal.FreeCoTaskMem(mem)
@@ -1741,7 +1748,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
             p = mem
             For i = 0 To length - 1
                 Marshal.StructureToPtr(data_array(i), p, False)
-                p = New IntPtr(p.ToInt32 + wsize)
+                p = IntPtr.Add(p, wsize)
             Next
             Result = AF_FuncData(handle, func_no, mem, length)
             Marshal.FreeCoTaskMem(mem)

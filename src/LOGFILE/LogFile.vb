@@ -200,6 +200,12 @@ Namespace LOGFILE
             End Get
         End Property
 
+        Friend Sub New(ByRef HW As HW, ByVal FileName As String)
+            _HW = HW
+            _FileName = FileName
+            _PlaybackTimer = New Timers.Timer
+        End Sub
+
 #Region "LogFile Control Methods"
 
 #Region "Control Methods"
@@ -229,7 +235,7 @@ Namespace LOGFILE
             _Status = LOG_STATUS.OPEN
 
             SOAR.WAF_LogfileLength(_Handle, lngLength)
-            _Length = Convert.ToInt64(lngLength)
+            _Length = System.Convert.ToInt64(lngLength)
 
             flinfo = New IO.FileInfo(_FileName)
             _Size = flinfo.Length
@@ -242,10 +248,10 @@ Namespace LOGFILE
             SOAR.WAF_PropArraySize(_Handle, "A717Tx", _A717TxChannelCount)
 
             For i = 0 To _A717RxChannelCount - 1
-                a717Rx.barker_code1 = Convert.ToUInt16(0)
-                a717Rx.barker_code2 = Convert.ToUInt16(0)
-                a717Rx.barker_code3 = Convert.ToUInt16(0)
-                a717Rx.barker_code4 = Convert.ToUInt16(0)
+                a717Rx.barker_code1 = System.Convert.ToUInt16(0)
+                a717Rx.barker_code2 = System.Convert.ToUInt16(0)
+                a717Rx.barker_code3 = System.Convert.ToUInt16(0)
+                a717Rx.barker_code4 = System.Convert.ToUInt16(0)
                 a717Rx.word_rate = 14
                 a717Rx.sync_policy = False
                 SOAR.WAF_A717RxChannelParams(_HW.GetActiveHandle(False), i, a717Rx)
@@ -311,7 +317,7 @@ Namespace LOGFILE
         ''' </summary>
         Public Function [Goto](ByVal Time As Long) As Integer
             Dim Ret As Integer
-            Ret = SOAR.WAF_LogfileGoto(_Handle, Convert.ToUInt32(Time))
+            Ret = SOAR.WAF_LogfileGoto(_Handle, System.Convert.ToUInt32(Time))
             If Ret <> 0 Then
                 Return Ret
             End If
@@ -336,29 +342,29 @@ Namespace LOGFILE
             End If
             ' The time is updated before dispatch, so it advances even for messages that are not
             ' mapped.
-            _CurrentTime = Convert.ToInt64(_GNM.time_ticks)
+            _CurrentTime = System.Convert.ToInt64(_GNM.time_ticks)
 
             Select Case _GNM.type
-                Case SOAR.AF_DT_M1553
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_1553_RX
                     ' For bus messages the result is the instance already held in _HW's tree, not
                     ' a new object. Only malformed messages and function steps are created fresh.
-                    Message = _HW.M1553_Channels(_GNM.channel).RTs(_GNM.ms1553_rt).SAs(_GNM.ms1553_sa)
-                Case SOAR.AF_DT_M1553_TX
+                    Message = _HW.M1553_Channels(_GNM.channel).RTs(_GNM.ms1553_rt).RxMessages(_GNM.ms1553_sa)
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_1553_TX
                     Message = _HW.M1553_Channels(_GNM.channel).RTs(_GNM.ms1553_rt).TxMessages(_GNM.ms1553_sa)
-                Case SOAR.AF_DT_M1553_MODECODE
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_1553_MODE
                     Message = _HW.M1553_Channels(_GNM.channel).RTs(_GNM.ms1553_rt).ModeMessages(_GNM.ms1553_mode_code)
-                Case SOAR.AF_DT_A429
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_A429RX
                     Message = _HW.A429_RxChannels(_GNM.channel).Labels(_GNM.a429.label)
-                Case SOAR.AF_DT_A429_TX
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_A429TX
                     Message = _HW.A429_TxChannels(_GNM.channel).Labels(_GNM.a429.label)
-                Case SOAR.AF_DT_A717
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_A717RX
                     Message = _HW.A717_RxChannels(_GNM.channel).SubFrames(_GNM.a717.subframe).Words(_GNM.a717.index)
-                Case SOAR.AF_DT_A717_TX
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_A717TX
                     Message = _HW.A717_TxChannels(_GNM.channel).SubFrames(_GNM.a717.subframe).Words(_GNM.a717.index)
-                Case SOAR.AF_DT_M1553_MALFORMED
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_1553_UNKNOWN
                     Message = New M1553.MalformedMessage(_HW.M1553_Channels(_GNM.channel), _GNM.ms1553)
-                Case SOAR.AF_DT_USERFUNC
-                    Message = New DEVICE.FuncStep(Convert.ToInt64(_GNM.time_ticks), CByte(_GNM.funcno))
+                Case SOAR.AF_GNM_TYPE.AF_GNM_TYPE_FUNCSTEP
+                    Message = New DEVICE.FuncStep(System.Convert.ToInt64(_GNM.time_ticks), CByte(_GNM.funcno))
                 Case Else
                     Message = Nothing
             End Select
@@ -644,7 +650,7 @@ ErrHandler:
             sw.Write("<Log  Type='Exported'>" + vbCrLf)
             sw.Write(vbTab + "<CreationDate>" + Format(Now, "dd MM yyyy HH:mm") + "</CreationDate>" + vbCrLf)
 
-            If _CV_Params And CV_PARAMS.PACKAGEDEF Then
+            If _CV_Params And CV_PARAMS.INC_PACKAGE_DEF Then
                 sw.Write(vbTab + "<Package>" + _HW.Package.Name + "</Package>" + vbCrLf)
             End If
 
@@ -652,10 +658,10 @@ ErrHandler:
             ' & is needed where a number joins text. With +, VB would try numeric addition and
             ' fail on the markup string.
             sw.Write(vbTab & "<FileSize>" & _Size & "</FileSize>" & vbCrLf)
-            sw.Write(vbTab + "<FileLength>" + ConvertMilliseconds(_Length) + "</FileLength>" + vbCrLf)
-            sw.Write(vbTab + "<StartTime>" + ConvertMilliseconds(_StartTime) + "</StartTime>" + vbCrLf)
-            sw.Write(vbTab + "<EndTime>" + ConvertMilliseconds(_EndTime) + "</EndTime>" + vbCrLf)
-            sw.Write(vbTab + "<Duration>" + ConvertMilliseconds(_Duration) + "</Duration>" + vbCrLf)
+            sw.Write(vbTab + "<FileLength>" + Helper.ConvertMilliseconds(_Length) + "</FileLength>" + vbCrLf)
+            sw.Write(vbTab + "<StartTime>" + Helper.ConvertMilliseconds(_StartTime) + "</StartTime>" + vbCrLf)
+            sw.Write(vbTab + "<EndTime>" + Helper.ConvertMilliseconds(_EndTime) + "</EndTime>" + vbCrLf)
+            sw.Write(vbTab + "<Duration>" + Helper.ConvertMilliseconds(_Duration) + "</Duration>" + vbCrLf)
             sw.Write(vbCrLf)
 
             sw.Write(vbTab + "<Messages>" + vbCrLf)
@@ -668,16 +674,16 @@ ErrHandler:
             ' attribute already holds it.
             serialParams.IncludeTime = True
             serialParams.IncludeSDI = True
-            If _CV_Params And CV_PARAMS.PACKAGEDEF Then
+            If _CV_Params And CV_PARAMS.INC_PACKAGE_DEF Then
                 serialParams.IncludePackageDef = True
             End If
-            If _CV_Params And CV_PARAMS.MESSAGENO Then
+            If _CV_Params And CV_PARAMS.INC_MSG_NO Then
                 serialParams.IncludeMessageNo = True
             End If
-            If _CV_Params And CV_PARAMS.CHANNELNO Then
+            If _CV_Params And CV_PARAMS.INC_CHANNEL_NO Then
                 serialParams.IncludeChannelNo = True
             End If
-            If _CV_Params And CV_PARAMS.COUNT Then
+            If _CV_Params And CV_PARAMS.INC_COUNT Then
                 serialParams.IncludeCount = True
             End If
 
@@ -697,8 +703,8 @@ ErrHandler:
                         ' OrElse "not a ModeMessage", and a nonzero flag result counts as True.
                         ' Mode messages pass only when MODECODES is set. The next line treats
                         ' malformed messages the same way with the MALFORMED flag.
-                        If _CV_Params And CV_PARAMS.MODECODES OrElse Not TypeOf (gnm) Is ModeMessage Then
-                            If _CV_Params And CV_PARAMS.MALFORMED OrElse Not TypeOf (gnm) Is MalformedMessage Then
+                        If _CV_Params And CV_PARAMS.INC_MODE_CODES OrElse Not TypeOf (gnm) Is ModeMessage Then
+                            If _CV_Params And CV_PARAMS.INC_MALFORMED_DATA OrElse Not TypeOf (gnm) Is MalformedMessage Then
 
                                 ' The serialiser takes seconds, so 12345 ms becomes 12.345.
                                 serialParams.Time = _CurrentTime / 1000
@@ -787,16 +793,16 @@ ErrHandler:
             sw.Write("<Log Type='Sampled'>" + vbCrLf)
             sw.Write(vbTab + "<CreationDate>" + Format(Now, "dd MM yyyy HH:mm") + "</CreationDate>" + vbCrLf)
 
-            If _CV_Params And CV_PARAMS.PACKAGEDEF Then
+            If _CV_Params And CV_PARAMS.INC_PACKAGE_DEF Then
                 sw.Write(vbTab + "<Package>" + _HW.Package.Name + "</Package>" + vbCrLf)
             End If
 
             sw.Write(vbTab + "<FileName>" + _FileName + "</FileName>" + vbCrLf)
             sw.Write(vbTab & "<FileSize>" & _Size & "</FileSize>" & vbCrLf)
-            sw.Write(vbTab + "<FileLength>" + ConvertMilliseconds(_Length) + "</FileLength>" + vbCrLf)
-            sw.Write(vbTab + "<StartTime>" + ConvertMilliseconds(_StartTime) + "</StartTime>" + vbCrLf)
-            sw.Write(vbTab + "<EndTime>" + ConvertMilliseconds(_EndTime) + "</EndTime>" + vbCrLf)
-            sw.Write(vbTab + "<Duration>" + ConvertMilliseconds(_Duration) + "</Duration>" + vbCrLf)
+            sw.Write(vbTab + "<FileLength>" + Helper.ConvertMilliseconds(_Length) + "</FileLength>" + vbCrLf)
+            sw.Write(vbTab + "<StartTime>" + Helper.ConvertMilliseconds(_StartTime) + "</StartTime>" + vbCrLf)
+            sw.Write(vbTab + "<EndTime>" + Helper.ConvertMilliseconds(_EndTime) + "</EndTime>" + vbCrLf)
+            sw.Write(vbTab + "<Duration>" + Helper.ConvertMilliseconds(_Duration) + "</Duration>" + vbCrLf)
             ' & rather than + for the same reason: the sample rate is a number.
             sw.Write(vbTab & "<SampleRate>" & _SA_SampleRate & "</SampleRate>" & vbCrLf)
             sw.Write(vbCrLf)
@@ -804,10 +810,10 @@ ErrHandler:
             serialParams.Indent = 4
 
             serialParams.IncludeTime = False
-            If _CV_Params And CV_PARAMS.PACKAGEDEF Then
+            If _CV_Params And CV_PARAMS.INC_PACKAGE_DEF Then
                 serialParams.IncludePackageDef = True
             End If
-            If _CV_Params And CV_PARAMS.COUNT Then
+            If _CV_Params And CV_PARAMS.INC_COUNT Then
                 serialParams.IncludeCount = True
             End If
 
@@ -831,7 +837,7 @@ ErrHandler:
                 serialParams.Time = _CurrentTime / 1000
 
                 sb.Append(vbTab)
-                sb.AppendFormat("<Sample T='{0}'>", ConvertMilliseconds(_CurrentTime))
+                sb.AppendFormat("<Sample T='{0}'>", Helper.ConvertMilliseconds(_CurrentTime))
                 sb.Append(vbCrLf)
 
                 ' The group tags depend only on channel counts. The opening and closing checks
@@ -859,7 +865,7 @@ ErrHandler:
                                 msg.Serialise(sb, serialParams)
                             End If
                         Next
-                        If _CV_Params And CV_PARAMS.MODECODES Then
+                        If _CV_Params And CV_PARAMS.INC_MODE_CODES Then
                             For Each msg As M1553.ModeMessage In RT.ModeMessages
                                 If msg.MsgCount > 0 Then
                                     msg.Serialise(sb, serialParams)

@@ -73,6 +73,15 @@ Namespace LOGFILE
 
 #End Region
 
+    ''' <summary>Results carried by the CONVERT STOPPED event</summary>
+    Public Enum COMMONERR As Integer
+        SUCCESS = 0
+        HARDWARE_BUSY = 1
+        FILE_READ_ERROR = 2
+        FILE_WRITE_ERROR = 4
+        END_OF_FILE = &H80000011
+    End Enum
+
     ''' <summary>
     ''' Friend, so it is only used inside this assembly. OK is the implicit 0 and EOF is 1.
     ''' </summary>

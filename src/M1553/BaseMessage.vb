@@ -229,24 +229,24 @@ Namespace M1553
             End Set
         End Property
         <Browsable(False)> _
-        Public ReadOnly Property DataItems(ByVal Index As Integer) As DataItem
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As DataItem
             Get
                 ' Any failure, such as a bad index or key, gives Nothing, so callers must check
                 ' for it.
                 Try
-                    DataItems = _DataItems(Index)
+                    Item = _DataItems(Index)
                 Catch e As System.Exception
-                    DataItems = Nothing
+                    Item = Nothing
                 End Try
             End Get
         End Property
         <Browsable(False)> _
-        Public ReadOnly Property DataItems(ByVal ID As String) As DataItem
+        Default Public ReadOnly Property Item(ByVal ID As String) As DataItem
             Get
                 Try
-                    DataItems = _DataItems(ID)
+                    Item = _DataItems(ID)
                 Catch e As System.Exception
-                    DataItems = Nothing
+                    Item = Nothing
                 End Try
             End Get
         End Property
@@ -375,9 +375,9 @@ Namespace M1553
         ''' </summary>
         Protected Sub ExtractMessageStatus(ByVal message_status As Short, ByRef Parity As PARITY, ByRef ManchesterError As Boolean, ByRef Bus As BUS_HALF)
             If (message_status And 8) Then
-                Parity = M1553.PARITY.BAD
+                Parity = PARITY.BAD
             Else
-                Parity = M1553.PARITY.GOOD
+                Parity = PARITY.GOOD
             End If
             If (message_status And 16) Then
                 ManchesterError = True
@@ -418,9 +418,9 @@ Namespace M1553
                 End If
 
                 If status.status And 8 Then
-                    ._Parity = M1553.PARITY.BAD
+                    ._Parity = PARITY.BAD
                 Else
-                    ._Parity = M1553.PARITY.GOOD
+                    ._Parity = PARITY.GOOD
                 End If
             End With
             Return tx_status
@@ -434,7 +434,7 @@ Namespace M1553
                 ._SubAddress = command.subaddress
                 ' A true txrx flag maps to TX flow.
                 If command.txrx = True Then
-                    ._Flow = M1553.FLOW_TYPE.TX
+                    ._Flow = FLOW_TYPE.TX
                 Else
                     ._Flow = FLOW_TYPE.RX
                 End If
@@ -447,9 +447,9 @@ Namespace M1553
                 End If
 
                 If command.status And 8 Then
-                    ._Parity = M1553.PARITY.BAD
+                    ._Parity = PARITY.BAD
                 Else
-                    ._Parity = M1553.PARITY.GOOD
+                    ._Parity = PARITY.GOOD
                 End If
             End With
             Return tx_command
@@ -469,9 +469,9 @@ Namespace M1553
                 End If
 
                 If Data.status And 8 Then
-                    ._Parity = M1553.PARITY.BAD
+                    ._Parity = PARITY.BAD
                 Else
-                    ._Parity = M1553.PARITY.GOOD
+                    ._Parity = PARITY.GOOD
                 End If
             End With
             ExtractDataWord = tx_data

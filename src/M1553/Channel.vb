@@ -185,9 +185,9 @@ Namespace M1553
             End Get
         End Property
         <Browsable(False)> _
-        Public ReadOnly Property RTs(ByVal Index As Integer) As RT
+        Default Public ReadOnly Property Item(ByVal Index As Integer) As RT
             Get
-                Return _RTCollection.Item(Index)
+                Return _RTCollection(Index)
             End Get
         End Property
 

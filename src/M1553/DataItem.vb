@@ -87,7 +87,7 @@ Public Class DataItem
 		End If
 		' Apostrophes in the name become backquotes because the attribute is delimited with single
 		' quotes.
-		xml.AppendFormat("<DI Name='{0}' W='{1}' V='{2}' DV='{3}'", Name.Replace("'", "`"), wordnum, _Value(0), _Value.DisplayValue)
+		xml.AppendFormat("<DI Name='{0}' W='{1}' V='{2}' DV='{3}'", Name.Replace("'", "`"), wordnum, _Value.Value(0), _Value.DisplayValue)
 		If Units <> "" Then xml.AppendFormat(" U='{0}'", Units)
 		xml.Append("/>")
 	End Sub

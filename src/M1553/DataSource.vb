@@ -92,7 +92,7 @@ Public Class DataSource : Inherits DorbeRen.Data.BaseDataSource
                                     Case MESSAGE_DISPLAY_TYPE.BUS
                                         ' Shows the bus enum name; GetRange pairs bus 0 with "A"
                                         ' and 1 with "B".
-                                        Return CType(rx.Bus, M1553.BUS).ToString
+                                        Return CType(rx.Bus, BUS_HALF).ToString
                                     Case MESSAGE_DISPLAY_TYPE.COMMAND_WORD
                                         Return CStr(rx.CommandWord.Raw)
                                     Case MESSAGE_DISPLAY_TYPE.STATUS_WORD
@@ -107,7 +107,7 @@ Public Class DataSource : Inherits DorbeRen.Data.BaseDataSource
                                 ' words rather than CommandWord and StatusWord.
                                 Select Case Format
                                     Case MESSAGE_DISPLAY_TYPE.BUS
-                                        Return CType(tx.Bus, M1553.BUS).ToString
+                                        Return CType(tx.Bus, BUS_HALF).ToString
                                     Case MESSAGE_DISPLAY_TYPE.COMMAND_WORD
                                         Return CStr(tx.TxCommandWord.Raw)
                                     Case MESSAGE_DISPLAY_TYPE.STATUS_WORD
@@ -119,7 +119,7 @@ Public Class DataSource : Inherits DorbeRen.Data.BaseDataSource
 
                                 Select Case Format
                                     Case MESSAGE_DISPLAY_TYPE.BUS
-                                        Return CType(tx.Bus, M1553.BUS).ToString
+                                        Return CType(tx.Bus, BUS_HALF).ToString
                                     Case MESSAGE_DISPLAY_TYPE.COMMAND_WORD
                                         Return CStr(tx.CommandWord.Raw)
                                     Case MESSAGE_DISPLAY_TYPE.STATUS_WORD

@@ -395,16 +395,16 @@ Public Class TxMessage
                     ' A double word puts this word in the high 16 bits and the next word in the
                     ' low 16. For example, &H1234 and &H5678 give &H12345678. If the next word was
                     ' not received, the low half is 0.
-                    MSW = Convert.ToInt32(_DataWords.Item(DataItem.WordNumber).Raw)
+                    MSW = Convert.ToInt32(_DataWords(DataItem.WordNumber).Raw)
                     If DataItem.WordNumber + 1 < _DataWords.Count Then
-                        LSW = Convert.ToInt32(_DataWords.Item(DataItem.WordNumber + 1).Raw)
+                        LSW = Convert.ToInt32(_DataWords(DataItem.WordNumber + 1).Raw)
                     Else
                         LSW = 0
                     End If
                     MSW = MSW << 16
                     RawValue = LSW Or MSW
                 Else
-                    RawValue = Convert.ToInt32(_DataWords.Item(DataItem.WordNumber).Raw)
+                    RawValue = Convert.ToInt32(_DataWords(DataItem.WordNumber).Raw)
                 End If
                 ' Decoding and trigger checks run only when the raw value changed. An unchanged
                 ' value keeps its display text and does not fire triggers again.

@@ -110,7 +110,7 @@ Public Class RT
     End Property
 
     <System.ComponentModel.Browsable(False)> _
-    ReadOnly Property RxMessages(ByVal Index As Integer) As RxMessage
+    Default ReadOnly Property Item(ByVal Index As Integer) As RxMessage
         Get
             Return _RxMessageCollection(Index)
         End Get
@@ -689,13 +689,13 @@ Public Class RT
             End If
             For Each RxMessage As RxMessage In _
               Source.RxMessages
-                _RxMessageCollection.RxMessages(RxMessage.SubAddress).Copy(RxMessage)
+                _RxMessageCollection(RxMessage.SubAddress).Copy(RxMessage)
             Next
             For Each TxMessage As TxMessage In Source.TxMessages
-                _TxMessageCollection.TxMessages(TxMessage.SubAddress).Copy(TxMessage)
+                _TxMessageCollection(TxMessage.SubAddress).Copy(TxMessage)
             Next
             For Each ModeMessage As ModeMessage In Source.ModeMessages
-                _ModeMessageCollection.ModeMessages(ModeMessage.ModeCode).Copy(ModeMessage)
+                _ModeMessageCollection(ModeMessage.ModeCode).Copy(ModeMessage)
             Next
         End With
     End Sub
@@ -799,7 +799,7 @@ Public Class RT
                                 While .LocalName <> "rxmessages"
                                     Select Case .LocalName
                                         Case "message"
-                                            TempMessage = _RxMessageCollection.RxMessages( _
+                                            TempMessage = _RxMessageCollection( _
                                                 CType(.GetAttribute("subaddress"), Integer) _
                                             )
                                             TempMessage.LoadXML(xmlrd)
@@ -813,7 +813,7 @@ Public Class RT
                                 While .LocalName <> "txmessages"
                                     Select Case .LocalName
                                         Case "message"
-                                            TempMessage = _TxMessageCollection.TxMessages( _
+                                            TempMessage = _TxMessageCollection( _
                                                             CType(.GetAttribute("subaddress"), Integer) _
                                                      )
                                             TempMessage.LoadXML(xmlrd)
@@ -829,7 +829,7 @@ Public Class RT
                                         Case "message"
                                             ' Mode messages are keyed by the modecode attribute
                                             ' converted to MODE_CODES.
-                                            TempMessage = _ModeMessageCollection.ModeMessages(CType(.GetAttribute("modecode"), MODE_CODES))
+                                            TempMessage = _ModeMessageCollection(CType(.GetAttribute("modecode"), MODE_CODES))
                                             TempMessage.LoadXML(xmlrd)
                                     End Select
                                     .Read()

@@ -21,7 +21,7 @@ Namespace M1553
 
         'fields
         '---------------------
-        Private _CommandWord As New CommandWord(FLOW_TYPE.EMPTY)
+        Private _CommandWord As New CommandWord(FLOW_TYPE.RX)
         Private _StatusWord As StatusWord
 
 #End Region
@@ -450,7 +450,7 @@ Namespace M1553
 
                             With DataItem._Value
                                 'To save updates rebuilding displayvalue, only rebuild when given a new value  
-                                nRet = DorbeRen.HW_DLLS.CONVERT.WCV_Decode(CInt(.ConversionType), Conversion, ._DisplayValue, Raw)
+                                nRet = DorbeRen.HW_DLLS.CONVERT.WCV_Decode(CInt(DataItem.ConversionType), Conversion, ._DisplayValue, Raw)
                                 ' A failed decode shows !ERROR!. The raw value has already been
                                 ' stored, so the same data is not decoded again until it changes.
                                 If nRet <> 0 Then

@@ -43,7 +43,7 @@ Namespace Display.Action
         Friend Sub LoadXML(ByRef xmlrd As System.Xml.XmlTextReader)
 
             _XMLAction = xmlrd.ReadInnerXml
-            _XMLAction = _XMLAction.Replace(vbCrLf, "")
+            _XMLAction = _XMLAction.Replace(vbCrLf, "").Replace(vbLf, "")
             _XMLAction = _XMLAction.Replace("<parameter>", "|")
             _XMLAction = _XMLAction.Replace("<parameter", "|")
             _XMLAction = _XMLAction.Replace("</parameter>", "")

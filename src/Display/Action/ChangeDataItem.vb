@@ -184,9 +184,9 @@ ERR_TRAP:
                 If CInt(SubArray(1)) = 0 Then
                     ' An A717 path adds the subframe type and word number: bus, direction,
                     ' channel, subframe, word, item.
-                    _DataItem = HW.A717_RxChannels(CInt(SubArray(2))).Words(CType(CInt(SubArray(3)), A717.SUBFRAME_TYPE), CInt(SubArray(4)))(CInt(SubArray(5)))
+                    _DataItem = HW.A717_RxChannels(CInt(SubArray(2))).Words(CType(CInt(SubArray(3)), A717.SUBFRAME_TYPE), CInt(SubArray(4))).DataItems(CInt(SubArray(5)))
                 Else
-                    _DataItem = HW.A717_TxChannels(CInt(SubArray(2))).Words(CType(CInt(SubArray(3)), A717.SUBFRAME_TYPE), CInt(SubArray(4)))(CInt(SubArray(5)))
+                    _DataItem = HW.A717_TxChannels(CInt(SubArray(2))).Words(CType(CInt(SubArray(3)), A717.SUBFRAME_TYPE), CInt(SubArray(4))).DataItems(CInt(SubArray(5)))
                 End If
 
             ElseIf BusType = "0" Then
@@ -212,7 +212,7 @@ ERR_TRAP:
                 BusType = SubArray(0)
 
                 If BusType = "1" Then
-                    _Set = HW.A429_TxChannels(CInt(SubArray(1)))(CInt(SubArray(2)))
+                    _Set = HW.A429_TxChannels(CInt(SubArray(1))).Sets(CInt(SubArray(2)))
                 ElseIf BusType = "2" Then
                     _Set = HW.A717_TxChannels(CInt(SubArray(1))).Sets(CInt(SubArray(2)))
                 ElseIf BusType = "0" Then

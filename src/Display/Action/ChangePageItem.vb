@@ -86,7 +86,7 @@ ERR_TRAP:
             str = Trim(StrArray(1))
             ' The item is loaded by list position while SaveXML writes Number, so the two must
             ' agree for the reference to survive a save and reload.
-            _PageItemToChange = _PageItem.Page.PageItems.Item(CInt(str))
+            _PageItemToChange = _PageItem.Page.PageItems(CInt(str))
 
             str = Trim(StrArray(2))
             _Show = CBool(str)

@@ -146,7 +146,7 @@ ERR_TRAP:
             BusType = SubArray(0)
 
             If BusType = "1" Then
-                _Set = HW.A429_TxChannels(CInt(SubArray(1)))(CInt(SubArray(2)))
+                _Set = HW.A429_TxChannels(CInt(SubArray(1))).Sets(CInt(SubArray(2)))
             ElseIf BusType = "2" Then
                 _Set = HW.A717_TxChannels(CInt(SubArray(1))).Sets(CInt(SubArray(2)))
             ElseIf BusType = "0" Then

@@ -134,7 +134,7 @@ InActionError:
             Dim playerID() As String = Param.Split(CChar(","))
             ' A parameter of "2,5" picks page 5 of page group 2. A missing part or a non-number
             ' disables the action.
-            _Page = oHW.Package.PageGroups.Item(CInt(playerID(0))).Pages.Item(CInt(playerID(1)))
+            _Page = oHW.Package.PageGroups(CInt(playerID(0))).Pages(CInt(playerID(1)))
             Exit Sub
 InActionError:
             _Enabled = False

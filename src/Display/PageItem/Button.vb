@@ -32,7 +32,7 @@ Namespace Display.PageItem
         ''' </summary>
         Default Public ReadOnly Property Action(ByVal Index As Integer) As Display.Action.Base
             Get
-                Return _Actions.Item(Index)
+                Return _Actions(Index)
             End Get
         End Property
         'Constructor

@@ -184,14 +184,14 @@ Public Class Chart
             .WriteElementString("size", _Size.Width & "," & _Size.Height)
             .WriteElementString("location", _Location.X & "," & _Location.Y)
             If _Anchor <> 0 Then .WriteElementString("anchor", _Anchor)
-            If Not _ForeColour.Equals(_Parent.ForeColour) Then .WriteElementString("forecolour", Converter.ConvertToString(_ForeColour))
-            If Not _BackColour.Equals(Color.Transparent) Then .WriteElementString("backcolour", Converter.ConvertToString(_BackColour))
+            If Not _ForeColour.Equals(Color.White) Then .WriteElementString("forecolour", Converter.ConvertToString(_ForeColour))
+            If Not _BackColour.Equals(Color.Black) Then .WriteElementString("backcolour", Converter.ConvertToString(_BackColour))
             If Not _BorderColour.Equals(Color.Transparent) Then .WriteElementString("bordercolour", Converter.ConvertToString(_BorderColour))
             If _BorderWidth <> 0 Then .WriteElementString("borderwidth", _BorderWidth)
             If Not _Enabled Then .WriteElementString("enabled", _Enabled.ToString)
             If Not _Visible Then .WriteElementString("visible", _Visible.ToString)
             If _Locked Then .WriteElementString("locked", _Locked.ToString)
-            If _TabStop Then .WriteElementString("tabstop", _TabStop.ToString)
+            If Not _TabStop Then .WriteElementString("tabstop", _TabStop.ToString)
             ' The integer is tested as a Boolean, so index 0, the default, is not written.
             If _TabIndex Then .WriteElementString("tabindex", _TabIndex)
 
@@ -207,7 +207,7 @@ Public Class Chart
             If Not _LegendVisible Then .WriteElementString("legendvisible", _LegendVisible.ToString)
             If _MarkersVisible Then .WriteElementString("markersvisible", _MarkersVisible.ToString)
 
-            Dim BoundSource As Base.BoundSource
+            Dim BoundSource As BoundSource
             ' One datasource element per bound source, in collection order. LoadXML adds them back
             ' in file order.
             For Each BoundSource In _BoundSources

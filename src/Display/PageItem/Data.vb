@@ -8,13 +8,13 @@ Namespace Display.PageItem
 
         Private _PageItems As PageItemCollection
 
-        ReadOnly Overloads Property Parent() As IContainer
+        ReadOnly Overloads Property Parent() As IContainer Implements IContainer.Parent
             Get
                 Return MyBase.Parent
             End Get
         End Property
 
-        Public Overrides ReadOnly Property Page() As Display.Page
+        Public Overrides ReadOnly Property Page() As Display.Page Implements IContainer.Page
             Get
                 Return MyBase.Page
             End Get
@@ -34,7 +34,7 @@ Namespace Display.PageItem
         ''' at (10,20) inside a panel at (100,50) on the page gives (110,70). It throws once the
         ''' parent has been cleared.
         ''' </summary>
-        ReadOnly Overloads Property PageLocation() As Point
+        ReadOnly Overloads Property PageLocation() As Point Implements IContainer.PageLocation
             Get
                 'check the parent
                 If _Parent Is Nothing Then
@@ -50,7 +50,7 @@ Namespace Display.PageItem
             End Get
         End Property
 
-        Overloads Property BackColour() As Color
+        Overloads Property BackColour() As Color Implements IContainer.BackColour
             Get
                 Return MyBase.BackColour
             End Get
@@ -59,7 +59,7 @@ Namespace Display.PageItem
             End Set
         End Property
 
-        Overloads Property ForeColour() As Color
+        Overloads Property ForeColour() As Color Implements IContainer.ForeColour
             Get
                 Return MyBase.ForeColour
             End Get
@@ -68,7 +68,7 @@ Namespace Display.PageItem
             End Set
         End Property
 
-        Overloads Property Font() As Font
+        Overloads Property Font() As Font Implements IContainer.Font
             Get
                 Return MyBase.Font
             End Get

@@ -58,9 +58,9 @@ Public Class Shape
 #End Region
 
 #Region "Constructor"
-    Public Sub New(ByRef Container As System.ComponentModel.IContainer, Optional ByVal Name As String = "")
+    Public Sub New(ByRef Container As IContainer, Optional ByVal Name As String = "")
 
-        Initialise(Container, Hardware.CONTROL_TYPE.SHAPE, 0, Name)
+        Initialise(Container, CONTROL_TYPE.SHAPE, 0, Name)
 
         ' These defaults must match the values SaveXML leaves out. A shape starts with no border
         ' and a transparent fill and background.

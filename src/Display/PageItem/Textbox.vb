@@ -27,9 +27,9 @@ Public Class Textbox
     End Property
 
 #Region "Constructor"
-    Public Sub New(ByRef Container As System.ComponentModel.IContainer, Optional ByVal Name As String = "")
+    Public Sub New(ByRef Container As IContainer, Optional ByVal Name As String = "")
 
-        Initialise(Container, Hardware.CONTROL_TYPE.TEXTBOX, 1, Name)
+        Initialise(Container, CONTROL_TYPE.TEXTBOX, 1, Name)
         ' These defaults must match the values SaveXML leaves out. A file that omits an element
         ' relies on them when it is loaded.
         _BackColour = Color.White
@@ -238,7 +238,7 @@ Public Class Textbox
                         Case "format"
                             ' Each format is an empty element carrying only attributes. Comparitor
                             ' and attribute are bytes, and the comparison value is a Double.
-                            _Formats.Add(New Display.Format(Me, CByte(.GetAttribute("comparitor")), _
+                            _Formats.Add(New PageItem.Format(Me, CByte(.GetAttribute("comparitor")), _
                                                                 CDbl(.GetAttribute("comparitorvalue")), _
                                                                 CByte(.GetAttribute("attribute")), _
                                                                 .GetAttribute("attributevalue")))

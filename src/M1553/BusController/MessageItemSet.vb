@@ -468,7 +468,7 @@ Namespace M1553.BusController
         ''' Three comma-separated integers, the last being Number, so the text changes whenever the
         ''' set's position in the collection changes.
         ''' </summary>
-        Friend ReadOnly Property XMLRepresentation As String
+        Friend ReadOnly Property XMLRepresentation As String Implements ISet.XMLRepresentation
 
             Get
                 Return CStr(0) & "," & CStr(_Channel.Number) & "," & CStr(Me.Number)
@@ -635,11 +635,11 @@ Namespace M1553.BusController
                     GoTo endsub
                 End If
 
-                ' Convert.ToUInt16 throws OverflowException for a gap outside 0 to 65535, and
-                ' Convert.ToUInt32 throws for a negative period. These conversions happen only on
+                ' System.Convert.ToUInt16 throws OverflowException for a gap outside 0 to 65535, and
+                ' System.Convert.ToUInt32 throws for a negative period. These conversions happen only on
                 ' this hardware path.
-                params.img = Convert.ToUInt16(IntermessageGap)
-                params.minor_cycle_period = Convert.ToUInt32(MinorCyclePeriod)
+                params.img = System.Convert.ToUInt16(IntermessageGap)
+                params.minor_cycle_period = System.Convert.ToUInt32(MinorCyclePeriod)
                 Dim err = SOAR.WAF_1553BCSetParams(_HW.GetActiveHandle(False), _Channel.Number, Set_To_Update, params)
                 If err Then Return err
             End If
@@ -822,8 +822,8 @@ endsub:
             End If
 
             ' Set defaults
-            bcparams.img = Convert.ToUInt16(_IntermessageGap)
-            bcparams.minor_cycle_period = Convert.ToUInt32(_MinorCyclePeriod)
+            bcparams.img = System.Convert.ToUInt16(_IntermessageGap)
+            bcparams.minor_cycle_period = System.Convert.ToUInt32(_MinorCyclePeriod)
 
             err = SOAR.WAF_1553BCSetParams(Handle, _Channel.Number, Index, bcparams)
 
@@ -859,7 +859,7 @@ endsub:
             End If
 
             For Each TI As TransmitItem In _TransmitItemCollection
-                bcdata.words = Convert.ToUInt32(TI.DataWords.Count())
+                bcdata.words = System.Convert.ToUInt32(TI.DataWords.Count())
 
                 'See if RT-RT
                 If TI.Destination Is Nothing Or TI.Source Is Nothing Then
@@ -917,11 +917,11 @@ endsub:
                 If TI.Parity = PARITY.BAD Then
                     ' The message-level parity choice is applied to both command words, even when
                     ' cw2 is unused.
-                    bcdata.cw1.status = Convert.ToUInt16(8)
-                    bcdata.cw2.status = Convert.ToUInt16(8)
+                    bcdata.cw1.status = System.Convert.ToUInt16(8)
+                    bcdata.cw2.status = System.Convert.ToUInt16(8)
                 Else
-                    bcdata.cw1.status = Convert.ToUInt16(0)
-                    bcdata.cw2.status = Convert.ToUInt16(0)
+                    bcdata.cw1.status = System.Convert.ToUInt16(0)
+                    bcdata.cw2.status = System.Convert.ToUInt16(0)
                 End If
 
                 'SetDataWord values
@@ -935,7 +935,7 @@ endsub:
 
                         If (I >= TI.DataWords.Count()) Then
                             dw.status = 0
-                            dw.word = Convert.ToUInt16(0)
+                            dw.word = System.Convert.ToUInt16(0)
                         Else
                             pd_param = TI(I)
 

@@ -29,7 +29,7 @@ Public Class SequenceItem
             Me._TransmitItem = Value
         End Set
     End Property
-    Public Property Bus() As BUS_HALF = DorbeRen.BUS_HALF.A
+    Public Property Bus() As BUS_HALF = BUS_HALF.A
     ''' <summary>
     ''' Valid only while the running total of transmit times, from the first item up to and
     ''' including this one, fits in the set's minor cycle period. With period 1000 and times 300,

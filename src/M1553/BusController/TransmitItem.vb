@@ -577,8 +577,8 @@ NotActive:
             End If
             ' The value is split high word first, for example &H12345678 gives &H1234 at Index and
             ' &H5678 at Index + 1. Going through Int64 keeps the shift and the mask non-negative,
-            ' so each half is within 0 to 65535 and Convert.ToUInt16 does not overflow.
-            Dim tmpRawValue As Int64 = Convert.ToInt64(RawValue)
+            ' so each half is within 0 to 65535 and System.Convert.ToUInt16 does not overflow.
+            Dim tmpRawValue As Int64 = System.Convert.ToInt64(RawValue)
 
             '***********************
             ' Note: Raw is a short which is an INT16, therefore it has a range of +-32768/65535
@@ -589,11 +589,11 @@ NotActive:
             ' exception.
             '***********************
             ' Set the value in memory
-            tDW._Raw = Convert.ToUInt16(tmpRawValue >> 16)
+            tDW._Raw = System.Convert.ToUInt16(tmpRawValue >> 16)
             ' Both halves take the same parity.
             tDW._Parity = Parity
 
-            tDW2._Raw = Convert.ToUInt16(tmpRawValue And &HFFFFL)
+            tDW2._Raw = System.Convert.ToUInt16(tmpRawValue And &HFFFFL)
             tDW2._Parity = Parity
 
             ' Set the value in hardware, if required
@@ -667,9 +667,9 @@ NotActive:
                 tDW2 = _DataWords(Index + 1)
                 If tDW2 Is Nothing Then Return -1
                 ' Get the unsigned short value of the converted string
-                tRawValue = Convert.ToUInt32(Convert.ToInt32(tDW1.Raw) << 16 Or Convert.ToInt32(tDW2.Raw))
+                tRawValue = System.Convert.ToUInt32(System.Convert.ToInt32(tDW1.Raw) << 16 Or System.Convert.ToInt32(tDW2.Raw))
             Else
-                tRawValue = Convert.ToUInt32(tDW1.Raw)
+                tRawValue = System.Convert.ToUInt32(tDW1.Raw)
             End If
             ' Nothing is written to the data words until the encode succeeds, so a failed encode
             ' leaves the item unchanged.
@@ -687,9 +687,9 @@ NotActive:
             ' The split mirrors the join above: the high 16 bits go to word Index and the low 16
             ' bits go to Index + 1.
             If DataItem.DoubleWord Then
-                tDW1._Raw = Convert.ToUInt16(Convert.ToInt64(tRawValue) >> 16)
+                tDW1._Raw = System.Convert.ToUInt16(System.Convert.ToInt64(tRawValue) >> 16)
                 tDW1._Parity = Parity
-                tDW2._Raw = Convert.ToUInt16(Convert.ToInt64(tRawValue) And &HFFFFL)
+                tDW2._Raw = System.Convert.ToUInt16(System.Convert.ToInt64(tRawValue) And &HFFFFL)
                 tDW2._Parity = Parity
                 ' Set the value in hardware, if required
                 If _Set._Channel.AllowBusControl And _HW.State = HW_STATE.TEST_RUNNING Then
@@ -733,18 +733,18 @@ NotActive:
             Else
                 ' The single-word path goes through the UShort overload, which rejects items that
                 ' have a source and also does the hardware update.
-                re = Me.SetValue(Index, Convert.ToUInt16(tRawValue), Parity)
+                re = Me.SetValue(Index, System.Convert.ToUInt16(tRawValue), Parity)
                 If re Then Return re
             End If
 NotActive:
         End Function
         ''' <summary>
-        ''' Convert.ToUInt16 throws OverflowException for values outside 0 to 65535 instead of
+        ''' System.Convert.ToUInt16 throws OverflowException for values outside 0 to 65535 instead of
         ''' wrapping.
         ''' </summary>
         Public Function SetValue(ByVal Index As Integer, ByVal RawValue As Integer, ByVal Parity As PARITY) As Integer
             ' For BC -> RT messages only
-            Dim re As Integer = Me.SetValue(Index, Convert.ToUInt16(RawValue), Parity)
+            Dim re As Integer = Me.SetValue(Index, System.Convert.ToUInt16(RawValue), Parity)
             If re Then Return re
         End Function
         Public Sub SaveValue()
@@ -871,7 +871,7 @@ NotActive:
                                 _Parity = CType(xmlrd.ReadString(), PARITY)
                             Case "dataword"
                                 DW = _DataWords(CType(.GetAttribute("number"), Integer))
-                                DW.Raw = Convert.ToInt32(.GetAttribute("raw"))
+                                DW.Raw = System.Convert.ToInt32(.GetAttribute("raw"))
                                 If Not .GetAttribute("parity") Is Nothing Then
                                     DW.Parity = CType(.GetAttribute("parity"), PARITY)
                                 End If

@@ -183,7 +183,7 @@ Namespace M1553.RTEmulator
         Private _ArrayList As New ArrayList
 
 #Region " Properties (public) "
-        Public ReadOnly Property [Set](ByVal Index As Integer) As [Set]
+        Default Public ReadOnly Property [Set](ByVal Index As Integer) As [Set]
             Get
                 Try
                     [Set] = _ArrayList(Index)
@@ -420,7 +420,7 @@ Namespace M1553.RTEmulator
             End Get
         End Property
 
-        Friend ReadOnly Property XMLRepresentation() As String
+        Friend ReadOnly Property XMLRepresentation() As String Implements ISet.XMLRepresentation
             Get
                 ' The format is "bus type,channel,RT,set number". For example, channel 1, RT 5 and
                 ' set 2 end in ",1,5,2".
@@ -543,8 +543,8 @@ Namespace M1553.RTEmulator
                         ' The target is indexed by the source's message number and word number, so
                         ' both sets need the same message and word layout. The Active state is not
                         ' copied.
-                        Me._MessageCollection.Item(m.Number).Item(d.WordNumber).Raw = d.Raw
-                        Me._MessageCollection.Item(m.Number).Item(d.WordNumber).Parity = d.Parity
+                        Me._MessageCollection(m.Number).DataWords(d.WordNumber).Raw = d.Raw
+                        Me._MessageCollection(m.Number).DataWords(d.WordNumber).Parity = d.Parity
                     Next
                 Next
             End With

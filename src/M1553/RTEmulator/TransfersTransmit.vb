@@ -41,7 +41,7 @@ Namespace M1553.RTEmulator
                 ' Outside a running test the value is only stored, and it reaches the hardware at
                 ' the next LoadRTEmulator.
                 If _Channel._HW.State = HW_STATE.TEST_RUNNING Then
-                    If SOAR.WAF_1553RTResponseTime(_Channel._HW.GetActiveHandle(True), _Channel.Number, Value) = 0 Then Return
+                    If SOAR.WAF_1553RTResponseTime(_Channel._HW.GetActiveHandle(True), _Channel.Number, Value) <> 0 Then Return
                 End If
                 _RTResponseTime = Value
             End Set
@@ -360,9 +360,9 @@ Namespace M1553.RTEmulator
                     Index = DataWord.ModeCode
                     ' Mode-code words are written to the channel's mode-code subaddress, indexed
                     ' by mode code rather than by their position in the collection.
-                    SOAR.WAF_1553RTUpdateWord(Channel._HW.GetActiveHandle(True), Channel.Number, _Set._RT.Number, _Set.Number, Channel.ModeCodeSubAddress, Index, XmtWord)
+                    SOAR.WAF_1553RTUpdateWord(Channel._HW.GetActiveHandle(True), Channel.Number, _Set._RT.Number, HWSet, Channel.ModeCodeSubAddress, Index, XmtWord)
                 Else
-                    SOAR.WAF_1553RTUpdateWord(Channel._HW.GetActiveHandle(True), Channel.Number, _Set._RT.Number, _Set.Number, _Number, Index, XmtWord)
+                    SOAR.WAF_1553RTUpdateWord(Channel._HW.GetActiveHandle(True), Channel.Number, _Set._RT.Number, HWSet, _Number, Index, XmtWord)
                 End If
             End If
         End Function
@@ -410,7 +410,7 @@ Namespace M1553.RTEmulator
                 XmtWord2.word = DataWord2._Raw
                 If DataWord2.Parity = PARITY.BAD Then XmtWord2.status = 8 Else XmtWord2.status = 0
 
-                Dim ErrorCode As Integer = SOAR.WAF_1553RTUpdateDoubleWord(Channel._HW.GetActiveHandle(True), Channel.Number, _Set._RT.Number, _Set.Number, _Number, Index, XmtWord1, XmtWord2)
+                Dim ErrorCode As Integer = SOAR.WAF_1553RTUpdateDoubleWord(Channel._HW.GetActiveHandle(True), Channel.Number, _Set._RT.Number, HWSet, _Number, Index, XmtWord1, XmtWord2)
                 If ErrorCode Then Return ErrorCode
             End If
         End Function
@@ -441,9 +441,9 @@ Namespace M1553.RTEmulator
                 If DataWord2 Is Nothing Then Return -1
                 ' For double-word items, the current contents of both words, high word first, are
                 ' passed in alongside the text to encode.
-                RawValue = Convert.ToInt32(DataWord.Raw) << 16 Or Convert.ToInt32(DataWord2.Raw)
+                RawValue = System.Convert.ToInt32(DataWord.Raw) << 16 Or System.Convert.ToInt32(DataWord2.Raw)
             Else
-                RawValue = Convert.ToInt32(DataWord.Raw)
+                RawValue = System.Convert.ToInt32(DataWord.Raw)
             End If
 
             ErrorCode = CONVERT.WCV_Encode(DataItem.ConversionType, ConvertStruct, Value, RawValue)
@@ -457,11 +457,11 @@ Namespace M1553.RTEmulator
             End If
 
             If DataItem.DoubleWord Then
-                DataWord._Raw = Convert.ToInt64(RawValue) >> 16
+                DataWord._Raw = System.Convert.ToInt64(RawValue) >> 16
                 DataWord._Parity = Parity
 
                 Dim DataWord2 As DataWord = _DataWordCollection(Index + 1)
-                DataWord2._Raw = Convert.ToInt64(RawValue) And &HFFFFL
+                DataWord2._Raw = System.Convert.ToInt64(RawValue) And &HFFFFL
                 DataWord2._Parity = Parity
 
                 'Sort out the RT emulation
@@ -489,16 +489,16 @@ Namespace M1553.RTEmulator
                     If ErrorCode Then Return ErrorCode
                 End If
             Else
-                ' Convert.ToUInt16 throws OverflowException if the encoded value is above 65535.
-                ErrorCode = SetValue(Index, Convert.ToUInt16(RawValue), Parity)
+                ' System.Convert.ToUInt16 throws OverflowException if the encoded value is above 65535.
+                ErrorCode = SetValue(Index, System.Convert.ToUInt16(RawValue), Parity)
                 If ErrorCode Then Return ErrorCode
             End If
         End Function
 
         Public Function SetValue(ByVal Index As Integer, ByVal RawValue As Integer, ByVal Parity As PARITY) As Integer
-            ' Convert.ToUInt16 throws OverflowException for a negative value or one above 65535.
+            ' System.Convert.ToUInt16 throws OverflowException for a negative value or one above 65535.
             ' DataWord.Raw goes through this overload, so it rejects such values the same way.
-            Dim ErrorCode As Integer = SetValue(Index, Convert.ToUInt16(RawValue), Parity)
+            Dim ErrorCode As Integer = SetValue(Index, System.Convert.ToUInt16(RawValue), Parity)
             If ErrorCode Then Return ErrorCode
         End Function
 
@@ -566,7 +566,7 @@ Namespace M1553.RTEmulator
                                 If .GetAttribute("parity") IsNot Nothing Then DataWord.Parity = CInt(.GetAttribute("parity"))
                                 ' A missing raw attribute reads as 0, which matches SaveXML
                                 ' leaving raw out when it is 0.
-                                DataWord.Raw = Convert.ToInt32(.GetAttribute("raw"))
+                                DataWord.Raw = System.Convert.ToInt32(.GetAttribute("raw"))
                         End Select
                         .Read()
                     End While
@@ -718,7 +718,7 @@ Namespace M1553.RTEmulator
         ''' <value>A 32-bit Integer value indicating the raw content of the dataword.</value>
         Public Property Raw() As Integer
             Get
-                Return Convert.ToInt32(_Raw)
+                Return System.Convert.ToInt32(_Raw)
             End Get
             Set(ByVal Value As Integer)
                 _Message.SetValue(_WordNumber, Value, _Parity)

@@ -1,6 +1,0 @@
-Namespace Zeus_Data
-Public Class Package
-Public Sub New(n As String)
-End Sub
-End Class
-End Namespace
