@@ -96,7 +96,7 @@ Public Class ZeusTests
     Assert.Equal(1, p.PageGroups.Count)
     Assert.Equal("Page1", p.PageGroups(0).Pages(0).Name)
     Assert.Equal(3, p.PageGroups(0).Pages(0).PageItems.Count)
-    Assert.Equal(3, p.PageGroups(0).Pages(0).PageItems(2).Actions.Count)
+    Assert.Equal(3, CType(p.PageGroups(0).Pages(0).PageItems(2), DorbeRen.Display.PageItem.Button).Actions.Count)
   End Sub
 
   <Fact>
