@@ -37,6 +37,10 @@ Public Class A429Tests
       Dim rl As Label = hw.A429_RxChannels(0).Labels(LBL)
       rl.SDISpecified = True
       Assert.Equal(32768.0, di.MSBWeight)
+      Dim s As [Set] = hw.A429_TxChannels(0).Sets(0)
+      Dim ti0 As TransmitItem = s.TransmitItems.Add(hw.A429_TxChannels(0).Labels(LBL), SDI_VALUES.SDI_00)
+      s.MinorCycles(0).SequenceItems.Add(ti0)
+      Assert.Equal(0, ti0.SetValue(di, "55"))
       Assert.Equal(0, ti.SetValue(di, "1234"))
       Assert.Equal(0, hw.StartTest())
       hw.Refresh()
@@ -49,11 +53,13 @@ Public Class A429Tests
       Assert.Equal("1234", di.Value.DisplayValue)
       Assert.Equal(1234.0, di.Value.Value)
       Assert.Equal("NORMAL", rl.Value.DisplayValue(DataSource.DISPLAY_TYPE.SSM))
-      ' SDI labels: only SDI 01 has traffic, and its data item slot decodes the same value
+      ' SDI labels: SDI 00 and 01 have traffic (01 sent last), each data item slot decodes its own word
       Assert.True(rl.SDILabels(SDI_VALUES.SDI_01).MsgCount >= 1)
       Assert.Equal(0L, rl.SDILabels(SDI_VALUES.SDI_10).MsgCount)
       Assert.Equal("1234", di.Value(SDI_VALUES.SDI_01).DisplayValue)
       Assert.Equal(CLng(ti.Raw), di.Value(SDI_VALUES.SDI_01).Raw)
+      Assert.Equal("55", di.Value(SDI_VALUES.SDI_00).DisplayValue)
+      Assert.Equal(CLng(ti0.Raw), di.Value(SDI_VALUES.SDI_00).Raw)
       ' a label with no traffic
       Assert.Equal(LABEL_STATUS.NO_DATA_RECEIVED, hw.A429_RxChannels(0).Labels(&O204).Status)
     Finally
@@ -246,10 +252,12 @@ Public Class A429Tests
       hw.Refresh()
       Dim rl As Label = hw.A429_RxChannels(0).Labels(LBL)
       Assert.Equal(PARITY.GOOD, rl.Parity)
+      Assert.Equal(0L, rl.MsgErrorCount)
       s.Parity = PARITY.BAD
       Assert.Equal(0, BitCount(ti.Raw) Mod 2)
       hw.Refresh()
       Assert.Equal(PARITY.BAD, rl.Parity)
+      Assert.True(rl.MsgErrorCount >= 1)
       Assert.Equal("100", di.Value.DisplayValue)
       ' words past the minor cycle are not sent
       Assert.Equal(LABEL_STATUS.DATA_RECEIVED, hw.A429_RxChannels(0).Labels(14).Status)

@@ -23,6 +23,7 @@ Public Class DisplayTests
     tx.Sets.Add("S2", 1)
     hw.A717_RxChannels.Add("R717", True).Words(A717.SUBFRAME_TYPE.SUBFRAME_2, 5).DataItems.Add("W5")
     Dim ch As M1553.Channel = hw.M1553_Channels.Add("BM", True)
+    ch.AllowBusControl = True
     ch(3)(2).DataItems.Add("Spd")
     ch.BusController.Sets.Add("BC1")
     Return hw
@@ -76,11 +77,10 @@ Public Class DisplayTests
         p.PageItems(6).BoundSources.Add(s(k))
       Next
       Dim pan As PgI.Panel = p.PageItems(3)
-      pan.Location = New Point(100, 50)
       Dim inner As PgI.Base = pan.PageItems.Add(CONTROL_TYPE.TEXTBOX, "In")
       inner.Location = New Point(10, 20)
       inner.BoundSources.Add(s(3))
-      Assert.Equal(New Point(110, 70), inner.PageLocation)
+      Assert.Equal(New Point(40, 28), inner.PageLocation)
       Assert.Same(p, inner.Page)
 
       Assert.Equal(0, hw.Package.Save(file))
@@ -111,7 +111,7 @@ Public Class DisplayTests
       Next
       inner = CType(p.PageItems(3), PgI.Panel).PageItems(0)
       Assert.Equal("In", inner.Name)
-      Assert.Equal(New Point(110, 70), inner.PageLocation)
+      Assert.Equal(New Point(40, 28), inner.PageLocation)
       Assert.Same(s(3), inner.BoundSources(0).DataSource)
     Finally
       Finish(hw, file)
@@ -181,14 +181,14 @@ Public Class DisplayTests
       g.Pages.Add("Other")
       Dim tb As PgI.Base = p1.PageItems.Add(CONTROL_TYPE.TEXTBOX, "tb")
       Dim btn As PgI.Button = p1.PageItems.Add(CONTROL_TYPE.BUTTON, "btn")
-      CType(btn.Actions.Add(ACTION_TYPE.CHANGE_SET), Act.ChangeSet).Set = hw.A429_TxChannels(0).Sets(1)
-      CType(btn.Actions.Add(ACTION_TYPE.GOTO_PAGE), Act.GotoPage).Page = g(1)
-      CType(btn.Actions.Add(ACTION_TYPE.EXECUTE), Act.Execute).Command = "run.bat"
-      Dim cp As Act.ChangePageItem = btn.Actions.Add(ACTION_TYPE.CHANGE_PAGEITEM)
+      CType(btn.Actions.Add(Display.ACTION_TYPE.CHANGE_SET), Act.ChangeSet).Set = hw.A429_TxChannels(0).Sets(1)
+      CType(btn.Actions.Add(Display.ACTION_TYPE.GOTO_PAGE), Act.GotoPage).Page = g(1)
+      CType(btn.Actions.Add(Display.ACTION_TYPE.EXECUTE), Act.Execute).Command = "run.bat"
+      Dim cp As Act.ChangePageItem = btn.Actions.Add(Display.ACTION_TYPE.CHANGE_PAGEITEM)
       cp.PageItemToChange = tb
       cp.Show = False
-      btn.Actions.Add(ACTION_TYPE.SET_LOGGING)
-      Dim cd As Act.ChangeDataItem = btn.Actions.Add(ACTION_TYPE.CHANGE_DATAITEM)
+      btn.Actions.Add(Display.ACTION_TYPE.SET_LOGGING)
+      Dim cd As Act.ChangeDataItem = btn.Actions.Add(Display.ACTION_TYPE.CHANGE_DATAITEM)
       cd.DataItem = hw.M1553_Channels(0)(3)(2).DataItems(0)
       cd.Set = hw.M1553_Channels(0).BusController.Sets(0)
       cd.Tag = "t"

@@ -64,7 +64,13 @@ Public Class ZeusTests
     Return "<zeus>" & Head(True) & _
       R("M_A429_CHANNEL", "ID=10|ChannelNo=0|Flow=Rx|Name=R717|Extended=247;5B8;A47;DB8;1;True") & _
       R("M_A429_LABEL", "ID=100|ParentID=10|Octal=65|Name=SF1W1|Logged=true|Comment=c") & _
-      Item("M_A429_LABELITEM", 200, 100, "Alt", "unsigned binary") & Broken & "</zeus>"
+      Item("M_A429_LABELITEM", 200, 100, "Alt", "unsigned binary") & _
+      R("M_A429_CHANNEL", "ID=11|ChannelNo=0|Flow=Tx|Name=T717|TransmissionDefID=21") & _
+      R("M_A429_LABEL", "ID=101|ParentID=11|Octal=66|Name=SF1W2|Logged=false|Comment=") & _
+      Item("M_A429_LABELITEM", 201, 101, "Hdg", "unsigned binary") & R("M_A429_DIRECTION_RX", "ID=301|ParentID=201|SDI=00") & _
+      R("M_BC_SET", "ID=400|ParentID=21|Name=S1|Active=true|InterwordGap=5|Index=0") & R("M_BC_MINOR", "ID=500|ParentID=400|Name=SF1|Index=0") & _
+      R("M_BC_MINOR_ITEM", "ID=600|ParentID=500|Index=2|LabelID=101|Bus=NONE|WordCount=0") & _
+      R("M_BC_MINOR_ITEM_DATA", "ID=700|ParentID=600|LabelDIReceiveID=301|Value=3") & Broken & "</zeus>"
   End Function
 
   Private Shared Function Write(ByVal Text As String) As String
@@ -124,6 +130,12 @@ Public Class ZeusTests
       Assert.Equal("R717", hw.A717_RxChannels(0).Name)
       Assert.Equal("SF1W1", w.Name)
       Assert.Equal(1, w.DataItems.Count)
+      Dim tx = hw.A717_TxChannels(0)
+      Dim st = tx.Sets(0)
+      Assert.Equal("S1", st.Name)
+      Dim ti = st.TransmitItems(tx.Words(1, 2))
+      Assert.NotNull(ti)
+      Assert.Same(ti, st(DorbeRen.A717.SUBFRAME_TYPE.SUBFRAME_1)(2).TransmitItem)
       hw.Package.Close()
     Finally
       File.Delete(f)
