@@ -730,8 +730,8 @@ Namespace A717
                 .MSBPos = MSBPos
                 .SignPos = SignPos
                 .Length = Length
-                .MSBWeight = MSBWeight
                 .ConversionType = ConvType
+                .MSBWeight = MSBWeight
                 .Precision = Precision
                 .Units = Units
                 .EnumText = EnumText

@@ -68,7 +68,7 @@ Public Class A717Tests
       ' slot 6 of subframe 2 also sends word 5
       s1(SF2)(6).TransmitItem = ti
       Assert.Equal(0, ti.SetValue(di, "1234"))
-      Assert.Equal(0, ti2.SetValue(di, "4321"))
+      Assert.Equal(0, ti2.SetValue(di, "3210"))
       Assert.Equal(1234S, ti.Raw)
       s1.SaveValues()
       Assert.Equal(0, hw.StartTest())
@@ -84,7 +84,7 @@ Public Class A717Tests
       Assert.False(s1.Active)
       Assert.Same(s2, tx.ActiveSet)
       hw.Refresh()
-      Assert.Equal("4321", di.Value.DisplayValue)
+      Assert.Equal("3210", di.Value.DisplayValue)
       Assert.Equal(0, rx.Words(SF2, 6).Raw)
       ' revert the idle set 1 to its saved value, then switch back to it
       s1.RevertToSaveValues()

@@ -635,8 +635,8 @@ Namespace M1553.BusController
                     GoTo endsub
                 End If
 
-                ' System.Convert.ToUInt16 throws OverflowException for a gap outside 0 to 65535, and
-                ' System.Convert.ToUInt32 throws for a negative period. These conversions happen only on
+                ' Convert.ToUInt16 throws OverflowException for a gap outside 0 to 65535, and
+                ' Convert.ToUInt32 throws for a negative period. These conversions happen only on
                 ' this hardware path.
                 params.img = System.Convert.ToUInt16(IntermessageGap)
                 params.minor_cycle_period = System.Convert.ToUInt32(MinorCyclePeriod)

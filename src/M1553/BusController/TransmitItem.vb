@@ -577,7 +577,7 @@ NotActive:
             End If
             ' The value is split high word first, for example &H12345678 gives &H1234 at Index and
             ' &H5678 at Index + 1. Going through Int64 keeps the shift and the mask non-negative,
-            ' so each half is within 0 to 65535 and System.Convert.ToUInt16 does not overflow.
+            ' so each half is within 0 to 65535 and Convert.ToUInt16 does not overflow.
             Dim tmpRawValue As Int64 = System.Convert.ToInt64(RawValue)
 
             '***********************
@@ -739,7 +739,7 @@ NotActive:
 NotActive:
         End Function
         ''' <summary>
-        ''' System.Convert.ToUInt16 throws OverflowException for values outside 0 to 65535 instead of
+        ''' Convert.ToUInt16 throws OverflowException for values outside 0 to 65535 instead of
         ''' wrapping.
         ''' </summary>
         Public Function SetValue(ByVal Index As Integer, ByVal RawValue As Integer, ByVal Parity As PARITY) As Integer

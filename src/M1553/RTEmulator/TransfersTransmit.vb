@@ -489,14 +489,14 @@ Namespace M1553.RTEmulator
                     If ErrorCode Then Return ErrorCode
                 End If
             Else
-                ' System.Convert.ToUInt16 throws OverflowException if the encoded value is above 65535.
+                ' Convert.ToUInt16 throws OverflowException if the encoded value is above 65535.
                 ErrorCode = SetValue(Index, System.Convert.ToUInt16(RawValue), Parity)
                 If ErrorCode Then Return ErrorCode
             End If
         End Function
 
         Public Function SetValue(ByVal Index As Integer, ByVal RawValue As Integer, ByVal Parity As PARITY) As Integer
-            ' System.Convert.ToUInt16 throws OverflowException for a negative value or one above 65535.
+            ' Convert.ToUInt16 throws OverflowException for a negative value or one above 65535.
             ' DataWord.Raw goes through this overload, so it rejects such values the same way.
             Dim ErrorCode As Integer = SetValue(Index, System.Convert.ToUInt16(RawValue), Parity)
             If ErrorCode Then Return ErrorCode
