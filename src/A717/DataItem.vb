@@ -42,10 +42,10 @@ Public Class DataItem : Inherits DorbeRen.Data.BaseDataItem
 
     Friend Overrides ReadOnly Property XMLRepresentation() As String
         Get
-            ' Joins bus type, flow, channel number, word index and item number with commas.
+            ' Joins bus type, flow, channel number, subframe, word index and item number with commas.
             ' Channel and item numbers are list positions, so this string changes whenever
             ' channels or items are reordered.
-            Return BUS_TYPE.A717 & "," & _Parent.Flow & "," & _Parent.Channel.Number & "," & _Parent.Index & "," & Number
+            Return BUS_TYPE.A717 & "," & _Parent.Flow & "," & _Parent.Channel.Number & "," & _Parent.SubFrame.Number & "," & _Parent.Index & "," & Number
         End Get
     End Property
 

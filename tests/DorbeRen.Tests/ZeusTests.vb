@@ -13,8 +13,8 @@ Public Class ZeusTests
     Return s & "</" & Table & ">"
   End Function
 
-  Private Shared Function Item(ByVal Table As String, ByVal ID As Integer, ByVal Parent As Integer, ByVal Name As String, ByVal Conv As String) As String
-    Return R(Table, "ID=" & ID & "|ParentID=" & Parent & "|Name=" & Name & "|MSBPos=28|Sign=0|FieldLength=16|Precision=0|MSBWeight=1024|ConvType=" & Conv & "|ConvForm=|Units=u")
+  Private Shared Function Item(ByVal Table As String, ByVal ID As Integer, ByVal Parent As Integer, ByVal Name As String, ByVal Conv As String, Optional ByVal Field As String = "MSBPos=28|Sign=0|FieldLength=16") As String
+    Return R(Table, "ID=" & ID & "|ParentID=" & Parent & "|Name=" & Name & "|" & Field & "|Precision=0|MSBWeight=1024|ConvType=" & Conv & "|ConvForm=|Units=u")
   End Function
 
   Private Shared Function Head(ByVal IsA717 As Boolean) As String
@@ -64,10 +64,10 @@ Public Class ZeusTests
     Return "<zeus>" & Head(True) & _
       R("M_A429_CHANNEL", "ID=10|ChannelNo=0|Flow=Rx|Name=R717|Extended=247;5B8;A47;DB8;1;True") & _
       R("M_A429_LABEL", "ID=100|ParentID=10|Octal=65|Name=SF1W1|Logged=true|Comment=c") & _
-      Item("M_A429_LABELITEM", 200, 100, "Alt", "unsigned binary") & _
+      Item("M_A429_LABELITEM", 200, 100, "Alt", "unsigned binary", "MSBPos=12|Sign=0|FieldLength=12") & _
       R("M_A429_CHANNEL", "ID=11|ChannelNo=0|Flow=Tx|Name=T717|TransmissionDefID=21") & _
       R("M_A429_LABEL", "ID=101|ParentID=11|Octal=66|Name=SF1W2|Logged=false|Comment=") & _
-      Item("M_A429_LABELITEM", 201, 101, "Hdg", "unsigned binary") & R("M_A429_DIRECTION_RX", "ID=301|ParentID=201|SDI=00") & _
+      Item("M_A429_LABELITEM", 201, 101, "Hdg", "unsigned binary", "MSBPos=12|Sign=0|FieldLength=12") & R("M_A429_DIRECTION_RX", "ID=301|ParentID=201|SDI=00") & _
       R("M_BC_SET", "ID=400|ParentID=21|Name=S1|Active=true|InterwordGap=5|Index=0") & R("M_BC_MINOR", "ID=500|ParentID=400|Name=SF1|Index=0") & _
       R("M_BC_MINOR_ITEM", "ID=600|ParentID=500|Index=2|LabelID=101|Bus=NONE|WordCount=0") & _
       R("M_BC_MINOR_ITEM_DATA", "ID=700|ParentID=600|LabelDIReceiveID=301|Value=3") & Broken & "</zeus>"
