@@ -699,10 +699,10 @@ ErrHandler:
                     ' Only refreshed messages are written, plus malformed ones, which need not be
                     ' refreshable. A Nothing from an unknown type is skipped.
                     If Not (gnm Is Nothing OrElse (Not gnm.Refreshable And Not TypeOf (gnm) Is MalformedMessage)) Then
-                        ' VB applies And before OrElse, so this reads (Params And MODECODES)
+                        ' VB applies And before OrElse, so this reads (Params And INC_MODE_CODES)
                         ' OrElse "not a ModeMessage", and a nonzero flag result counts as True.
-                        ' Mode messages pass only when MODECODES is set. The next line treats
-                        ' malformed messages the same way with the MALFORMED flag.
+                        ' Mode messages pass only when INC_MODE_CODES is set. The next line treats
+                        ' malformed messages the same way with the INC_MALFORMED_DATA flag.
                         If _CV_Params And CV_PARAMS.INC_MODE_CODES OrElse Not TypeOf (gnm) Is ModeMessage Then
                             If _CV_Params And CV_PARAMS.INC_MALFORMED_DATA OrElse Not TypeOf (gnm) Is MalformedMessage Then
 
