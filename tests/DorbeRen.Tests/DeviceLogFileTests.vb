@@ -251,8 +251,8 @@ Public Class DeviceLogFileTests
     End SyncLock
     ' a fast playback stops by itself at the end of the log
     Assert.Equal(0, lf.StartPlayback(False, 5000, 0))
-    WaitFor(Function() hw.State = HW_STATE.IDLE)
-    Assert.Contains(ACTION_EVENT.STOPPED, ev)
+    WaitFor(Function() ev.Contains(ACTION_EVENT.STOPPED))
+    Assert.Equal(HW_STATE.IDLE, hw.State)
   End Sub
 
   <Fact>
