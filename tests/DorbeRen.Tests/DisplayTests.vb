@@ -193,9 +193,11 @@ Public Class DisplayTests
       cd.Set = hw.M1553_Channels(0).BusController.Sets(0)
       cd.Tag = "t"
       cd.Value = "42"
+      Dim w5 As A717.Word = hw.A717_RxChannels(0).Words(A717.SUBFRAME_TYPE.SUBFRAME_2, 5)
+      CType(btn.Actions.Add(Display.ACTION_TYPE.CHANGE_DATAITEM), Act.ChangeDataItem).DataItem = w5.DataItems(0)
       btn.Actions.CheckValidity()
       Dim expect As String = "Make Active A429 Set: S2;Goto Page: Other;Execute: run.bat;Hide Page Item: tb;" & _
-        "Start Logging;Change M1553 Data Item: Spd (42);"
+        "Start Logging;Change M1553 Data Item: Spd (42);Change A717 Data Item: W5 ();"
       Assert.Equal(expect, Texts(btn))
 
       Assert.Equal(0, hw.Package.Save(file))
@@ -210,6 +212,7 @@ Public Class DisplayTests
       Assert.Same(hw.M1553_Channels(0)(3)(2).DataItems(0), cd.DataItem)
       Assert.Same(hw.M1553_Channels(0).BusController.Sets(0), cd.Set)
       Assert.Equal("t", cd.Tag)
+      Assert.Same(hw.A717_RxChannels(0).Words(A717.SUBFRAME_TYPE.SUBFRAME_2, 5).DataItems(0), CType(btn(6), Act.ChangeDataItem).DataItem)
 
       ' targets that went away (or were never given) disable their actions
       hw.A429_TxChannels(0).Sets(1).Delete()
@@ -218,7 +221,7 @@ Public Class DisplayTests
       g(0).PageItems(0).Delete()
       btn.Actions.CheckValidity()
       Assert.Equal("Make Active Set: Not Found(off);Goto Page: Not Found(off);Execute: Not Specified(off);" & _
-        "Change Page Item: Not Specified(off);Start Logging;Change M1553 Data Item: Spd (42);", Texts(btn))
+        "Change Page Item: Not Specified(off);Start Logging;Change M1553 Data Item: Spd (42);Change A717 Data Item: W5 ();", Texts(btn))
     Finally
       Finish(hw, file)
     End Try
