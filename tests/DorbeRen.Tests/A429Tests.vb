@@ -199,7 +199,7 @@ Public Class A429Tests
       Dim rx As RxChannel = hw.A429_RxChannels(0)
       Dim rl As Label = rx.Labels(LBL)
       For Each t As Integer In New Integer() {0, 50, 1000000}
-        rx.LabelStatusThreshold = t
+        hw.SetFreshThreshold(t)
         hw.Refresh()
         Assert.True(rl.Age >= 50)
         Assert.Equal(If(t = 50, LABEL_STATUS.NO_DATA_RECEIVED, LABEL_STATUS.DATA_RECEIVED), rl.Status)

@@ -94,6 +94,15 @@ Public Class DeviceLogFileTests
       Threading.Thread.Sleep(100)
       Assert.True(d.TimeTickCount > 0)
       Assert.Equal(0, hw.StopTest())
+      Assert.Equal(0, d.WriteBuffered({1, 2}))
+      Assert.Equal(0, d.WriteFlush())
+      ' a firmware update closes the unit, rebuilds the collection and reselects it by serial
+      Dim fw As String = IO.Path.GetTempFileName()
+      Assert.Equal(0, d.UpdateFirmware(fw))
+      IO.File.Delete(fw)
+      Assert.NotSame(d, hw.ActiveDevice)
+      Assert.Equal("80507001", hw.ActiveDevice.Serial)
+      Assert.NotEqual(0, hw.ActiveDevice.UpdateFirmware(fw))
     Finally
       d.Close()
     End Try
