@@ -129,8 +129,8 @@ Public Class DataItem : Inherits DorbeRen.Data.BaseDataItem
             MSBPos = .MSBPos
             SignPos = .SignPos
             Length = .Length
-            MSBWeight = .MSBWeight
             ConversionType = .ConversionType
+            MSBWeight = .MSBWeight
             Precision = .Precision
             Units = .Units
             Comment = .Comment

@@ -934,7 +934,7 @@ Public Class Device
         buf(1) = cmd
         Array.Copy(data, 0, buf, 2, data.Length)
 
-        WriteLock(buf)
+        Return WriteLock(buf)
     End Function
 
     ''' <summary>

@@ -585,10 +585,9 @@ ErrHandler:
             _CV_Thread = New Thread(AddressOf ProcessExport)
             ' Below-normal priority lets normal-priority threads run ahead of a long export.
             _CV_Thread.Priority = ThreadPriority.BelowNormal
-            _CV_Thread.Start()
-
             _HW._State = HW_STATE.CONVERSION_RUNNING
             _HW.RaiseActionEvent(ACTION_TYPE.CONVERT, ACTION_EVENT.STARTED, 0)
+            _CV_Thread.Start()
 
         End Sub
 
@@ -617,10 +616,9 @@ ErrHandler:
             'Spawn a thread to Sample the LogFile
             _CV_Thread = New Thread(AddressOf ProcessSample)
             _CV_Thread.Priority = ThreadPriority.BelowNormal
-            _CV_Thread.Start()
-
             _HW._State = HW_STATE.CONVERSION_RUNNING
             _HW.RaiseActionEvent(ACTION_TYPE.CONVERT, ACTION_EVENT.STARTED, 0)
+            _CV_Thread.Start()
 
         End Sub
 

@@ -151,8 +151,8 @@ Public Class DataItem
 			Me.MSBPos = .MSBPos
 			Me.SignPos = .SignPos
 			Me.Length = .Length
-			Me.MSBWeight = .MSBWeight
 			Me.ConversionType = .ConversionType
+			Me.MSBWeight = .MSBWeight
 			Me.Precision = .Precision
 			Me.Units = .Units
 			Me.Comment = .Comment

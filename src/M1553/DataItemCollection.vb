@@ -173,8 +173,8 @@ Public Class DataItemCollection : Implements IEnumerable
             .MSBPos = MSBPos
             .SignPos = SignPos
             .Length = Length
-            .MSBWeight = MSBWeight
             .ConversionType = ConvType
+            .MSBWeight = MSBWeight
             .Precision = Precision
             .Units = Units
             .EnumText = EnumText

@@ -218,6 +218,10 @@ Public Class A717Tests
       Assert.Equal(2, tx2.Sets.Count)
       Assert.Equal(4095S, tx2.Sets(1).TransmitItems(69).Raw)
       Assert.True(tx2.Sets(0).Active)
+      ' copying an Rx channel keeps its data items' MSB weight
+      Dim rx2 As RxChannel = hw.A717_RxChannels.Add("RX1")
+      rx2.Copy(hw.A717_RxChannels(0))
+      Assert.Equal(2048.0, rx2.Words(SF2, 5)(0).MSBWeight)
     Finally
       Finish(hw)
     End Try

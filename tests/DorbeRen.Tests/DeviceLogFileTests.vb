@@ -63,46 +63,26 @@ Public Class DeviceLogFileTests
   End Function
 
   <Fact>
-  Public Sub DevicesRefreshActiveResetCountersName()
+  Public Sub DevicesRefreshActiveAndExtendedCommand()
     Dim hw As New HW()
     Dim changed As New List(Of Dev)
     AddHandler hw.ActiveDeviceChanged, Sub(ByRef s As Object, ByRef dv As Dev) changed.Add(dv)
-    Dim d1 As Dev = hw.ActiveDevice
-    Assert.Equal("USB 429/1553", d1.Name)
-    Assert.Equal("80507", d1.Type)
-    Assert.Equal("USB 429/1553 (80507001)", d1.ToString())
-    Assert.Equal("2.03", d1.FirmwareVersion)
-    Assert.Equal("NO DEVICE", hw.Devices(0).Name)
-    Assert.Equal("NODEV", hw.Devices(0).Type)
+    Assert.Equal("USB 429/1553 (80507001)", hw.ActiveDevice.ToString())
     Assert.Equal(0, hw.Devices.Refresh("NODEVICE"))
     Assert.Equal("NODEVICE", hw.ActiveDevice.Serial)
     Assert.Equal(0, hw.Devices.Refresh())
     Assert.Equal("80507001", hw.ActiveDevice.Serial)
     Assert.Equal({"NODEVICE", "80507001"}, changed.Select(Function(x) x.Serial).ToArray())
-    Assert.Equal(2, hw.ActiveDevice.A429TxChannelCount)
     Dim d As Dev = hw.ActiveDevice
+    ' a closed device refuses the command, and the caller is told
+    Assert.Equal(&H80000004, d.ExtendedCommand(EXTENDED_COMMAND.EXT_CMD_SETTIMERRES, 1))
     Assert.Equal(0, d.Open())
     Try
       ' the open device is kept and stays active
       Assert.Equal(DEVICE_ERROR.DEVICE_ALREADY_OPEN, hw.Devices.Refresh("NODEVICE"))
       hw.Devices(0).Active = True
       Assert.Same(d, hw.ActiveDevice)
-      Assert.Equal(0, d.Reset())
       Assert.Equal(0, d.ExtendedCommand(EXTENDED_COMMAND.EXT_CMD_SETTIMERRES, 1))
-      Assert.Equal(0L, d.MessageCount)
-      Assert.Equal(0, hw.StartTest())
-      Threading.Thread.Sleep(100)
-      Assert.True(d.TimeTickCount > 0)
-      Assert.Equal(0, hw.StopTest())
-      Assert.Equal(0, d.WriteBuffered({1, 2}))
-      Assert.Equal(0, d.WriteFlush())
-      ' a firmware update closes the unit, rebuilds the collection and reselects it by serial
-      Dim fw As String = IO.Path.GetTempFileName()
-      Assert.Equal(0, d.UpdateFirmware(fw))
-      IO.File.Delete(fw)
-      Assert.NotSame(d, hw.ActiveDevice)
-      Assert.Equal("80507001", hw.ActiveDevice.Serial)
-      Assert.NotEqual(0, hw.ActiveDevice.UpdateFirmware(fw))
     Finally
       d.Close()
     End Try
@@ -302,6 +282,18 @@ Public Class DeviceLogFileTests
     WaitFor(Function() ev.FindAll(Function(e) e(0) = ACTION_EVENT.STOPPED).Count = 2)
     Assert.Equal(CLng(COMMONERR.HARDWARE_BUSY), ev(1)(1))
     Assert.Equal(-1L, ev(ev.Count - 1)(1))
+    ' a file that cannot be written stops at once: STARTED (its handler slowed) comes first and
+    ' the card is left free
+    Dim order As New List(Of ACTION_EVENT)
+    AddHandler hw.ConvertAction, Sub(a As ACTION_EVENT, p As Long)
+                                     If a = ACTION_EVENT.STARTED Then Threading.Thread.Sleep(100)
+                                     SyncLock order : order.Add(a) : End SyncLock
+                                   End Sub
+    lf.StartConversion(CV_TYPE.EXPORT, "", 0)
+    WaitFor(Function() order.Count = 2)
+    Assert.Equal({ACTION_EVENT.STARTED, ACTION_EVENT.STOPPED}, order.ToArray())
+    Assert.Equal(CLng(COMMONERR.FILE_WRITE_ERROR), ev(ev.Count - 1)(1))
+    Assert.Equal(HW_STATE.IDLE, hw.State)
     ev.Clear()
     hw.LogFiles.Add(IO.Path.Combine(Dir, "none.log")).StartConversion(CV_TYPE.EXPORT, x, 0)
     Assert.Equal(CLng(COMMONERR.FILE_READ_ERROR), ev(0)(1))

@@ -183,7 +183,7 @@ Public Class DisplayTests
       Dim btn As PgI.Button = p1.PageItems.Add(CONTROL_TYPE.BUTTON, "btn")
       CType(btn.Actions.Add(Display.ACTION_TYPE.CHANGE_SET), Act.ChangeSet).Set = hw.A429_TxChannels(0).Sets(1)
       CType(btn.Actions.Add(Display.ACTION_TYPE.GOTO_PAGE), Act.GotoPage).Page = g(1)
-      CType(btn.Actions.Add(Display.ACTION_TYPE.EXECUTE), Act.Execute).Command = "run.bat"
+      CType(btn.Actions.Add(Display.ACTION_TYPE.EXECUTE), Act.Execute).Command = "report.bat A&B"
       Dim cp As Act.ChangePageItem = btn.Actions.Add(Display.ACTION_TYPE.CHANGE_PAGEITEM)
       cp.PageItemToChange = tb
       cp.Show = False
@@ -196,7 +196,7 @@ Public Class DisplayTests
       Dim w5 As A717.Word = hw.A717_RxChannels(0).Words(A717.SUBFRAME_TYPE.SUBFRAME_2, 5)
       CType(btn.Actions.Add(Display.ACTION_TYPE.CHANGE_DATAITEM), Act.ChangeDataItem).DataItem = w5.DataItems(0)
       btn.Actions.CheckValidity()
-      Dim expect As String = "Make Active A429 Set: S2;Goto Page: Other;Execute: run.bat;Hide Page Item: tb;" & _
+      Dim expect As String = "Make Active A429 Set: S2;Goto Page: Other;Execute: report.bat A&B;Hide Page Item: tb;" & _
         "Start Logging;Change M1553 Data Item: Spd (42);Change A717 Data Item: W5 ();"
       Assert.Equal(expect, Texts(btn))
 
@@ -213,6 +213,10 @@ Public Class DisplayTests
       Assert.Same(hw.M1553_Channels(0).BusController.Sets(0), cd.Set)
       Assert.Equal("t", cd.Tag)
       Assert.Same(hw.A717_RxChannels(0).Words(A717.SUBFRAME_TYPE.SUBFRAME_2, 5).DataItems(0), CType(btn(6), Act.ChangeDataItem).DataItem)
+      ' a copied page's button keeps every action's settings
+      Dim pc As Page = g.Pages.Add("")
+      pc.Copy(g(0))
+      Assert.Equal(expect, Texts(pc.PageItems(1)))
 
       ' targets that went away (or were never given) disable their actions
       hw.A429_TxChannels(0).Sets(1).Delete()

@@ -75,6 +75,13 @@ Public Class M1553Tests
       Assert.Equal(RT_COMMAND_STATUS.RX_COMMANDS, r.BusACommandStatus)
       Assert.Equal(RT_COMMAND_STATUS.TX_COMMANDS, r.BusBCommandStatus)
       Assert.Equal(RT_ERROR_STATUS.NO_ERRORS, r.ErrorStatus)
+      ' an MSB weight given at Add scales the word (LSB 0.5), and a copied channel keeps it
+      Dim half As DataItem = rx.DataItems.Add("Half", "H", 0, False, 16, 0, 16, 16384, U16, 1, "", "", "", "")
+      Assert.Equal("617.0", Shown(hw, half))
+      hw.StopTest()
+      Dim ch2 As Channel = hw.M1553_Channels.Add("B2")
+      ch2.Copy(hw.M1553_Channels(0))
+      Assert.Equal(16384.0, ch2(5)(3)(2).MSBWeight)
     Finally
       Finish(hw)
     End Try

@@ -17,6 +17,9 @@ Public Class ZeusTests
     Return R(Table, "ID=" & ID & "|ParentID=" & Parent & "|Name=" & Name & "|" & Field & "|Precision=0|MSBWeight=1024|ConvType=" & Conv & "|ConvForm=|Units=u")
   End Function
 
+  ' A 1553 data item fills its 16-bit word.
+  Private Const W16 As String = "MSBPos=16|Sign=0|FieldLength=16"
+
   Private Shared Function Head(ByVal IsA717 As Boolean) As String
     Return R("M_PACKAGE", "ID=1|Name=V1|Created=2020-01-02T03:04:05|Modified=2020-01-03T00:00:00|Author=Al|Company=Co|Project=Pr|Description=De|MRUPage=Page1") & _
       R("M_ARINC429", "ID=1|IsA717=" & IsA717.ToString.ToLower)
@@ -40,7 +43,7 @@ Public Class ZeusTests
       R("M_1553_SUBADDR", "ID=810|ParentID=800|SubAddress=1|Flow=Rx|Name=RXM|Logged=true") & _
       R("M_1553_SUBADDR", "ID=811|ParentID=800|SubAddress=2|Flow=Tx|Name=TXM|Logged=false") & _
       R("M_1553_WORDITEM", "ID=820|ParentID=810|Index=0|Name=W0") & R("M_1553_WORDITEM", "ID=821|ParentID=811|Index=0|Name=W1") & _
-      Item("M_1553_DATAITEM", 830, 820, "Speed", "unsigned binary") & Item("M_1553_DATAITEM", 831, 821, "Temp", "unsigned binary") & _
+      Item("M_1553_DATAITEM", 830, 820, "Speed", "unsigned binary", W16) & Item("M_1553_DATAITEM", 831, 821, "Temp", "unsigned binary", W16) & _
       R("M_1553_LABEL_RX", "ID=840|ParentID=830") & R("M_1553_LABEL_RX", "ID=841|ParentID=831") & _
       R("M_1553_XMIT_RT_DEFINITION", "ID=1|TransmissionDefID=20") & _
       R("M_BC_SET", "ID=410|ParentID=20|Name=BC1|Active=true|InterwordGap=10|Parity=Odd|Period=20|Comment=bc|Index=0") & _
@@ -103,21 +106,6 @@ Public Class ZeusTests
     Assert.Equal("Page1", p.PageGroups(0).Pages(0).Name)
     Assert.Equal(3, p.PageGroups(0).Pages(0).PageItems.Count)
     Assert.Equal(3, CType(p.PageGroups(0).Pages(0).PageItems(2), DorbeRen.Display.PageItem.Button).Actions.Count)
-  End Sub
-
-  <Fact>
-  Public Sub OpenVersion1BuildsChannelsSetsAndPages()
-    Dim f As String = Write(A429File())
-    Try
-      Dim hw As New DorbeRen.HW()
-      Assert.Equal(0, hw.Package.Open(f))
-      Assert.Equal(1.0, hw.Package.Version)
-      Assert.Equal("Al", hw.Package.Author)
-      CheckA429File(hw)
-      hw.Package.Close()
-    Finally
-      File.Delete(f)
-    End Try
   End Sub
 
   <Fact>

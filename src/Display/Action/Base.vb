@@ -48,6 +48,7 @@ Namespace Display.Action
             _XMLAction = _XMLAction.Replace("<parameter", "|")
             _XMLAction = _XMLAction.Replace("</parameter>", "")
             _XMLAction = _XMLAction.Replace("/>", "")
+            _XMLAction = System.Net.WebUtility.HtmlDecode(_XMLAction)
 
         End Sub
 

@@ -125,6 +125,9 @@ ERR_TRAP:
                 _Enabled = .Enabled
                 _XMLAction = ._XMLAction
                 _DataItem = .DataItem
+                _Set = .[Set]
+                _Tag = .Tag
+                _Value = .Value
             End With
 
         End Sub

@@ -43,6 +43,7 @@ ERR_TRAP:
                 _Enabled = .Enabled
                 _XMLAction = ._XMLAction
                 _PageItemToChange = DirectCast(.PageItemToChange, PageItem.Base)
+                _Show = .Show
             End With
 
         End Sub
