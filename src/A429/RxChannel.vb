@@ -666,7 +666,7 @@ Public Class SDILabel : Inherits BaseLabel
         If params.IncludePackageDef And _Name <> "" Then
             ' The name is written as label name then SDI name, only when package definitions are
             ' included and the SDI label has a name.
-            xml.AppendFormat(" Name='{0} > {1}'", _Label.Name, _Name)
+            xml.AppendFormat(" Name='{0} > {1}'", System.Security.SecurityElement.Escape(_Label.Name), System.Security.SecurityElement.Escape(_Name))
         End If
         ' --- hex value decoded as one 32 bit word ensure the output is 4 bytes
         If Hex.Length > 8 Then
