@@ -286,9 +286,8 @@ Namespace A429
         End Function
 
         Public Function SetValue(ByVal RawValue As Integer, Optional ByVal SSM As SSM_VALUES = SSM_VALUES.SSM_ANY, Optional ByVal Parity As TX_PARITY = TX_PARITY.SET_PARITY) As Integer
-            ' With the default overflow checking a negative RawValue raises an OverflowException
-            ' here.
-            Dim r As Integer = SetValue(CType(RawValue, UInteger), SSM, Parity)
+            ' A negative RawValue is taken as its 32-bit two's complement pattern.
+            Dim r As Integer = SetValue(CUInt(CLng(RawValue) And &HFFFFFFFFL), SSM, Parity)
             If r Then
                 Return r
             End If
@@ -320,6 +319,10 @@ Namespace A429
         ''' </summary>
         Friend Sub SaveXML(ByRef xmlwr As System.Xml.XmlTextWriter)
 
+            If _Label Is Nothing Then
+                Exit Sub
+            End If
+
             With xmlwr
                 .WriteStartElement("transmititem")
                 .WriteAttributeString("label", _Label.Number)
@@ -341,10 +344,10 @@ Namespace A429
 
                 Else
                     'Save the saved raw and SSM values
-                    If _SSM <> SSM_VALUES.SSM_ANY Then
+                    If _SavedSSM <> SSM_VALUES.SSM_ANY Then
                         .WriteElementString("ssm", CStr(CInt(_SavedSSM)))
                     End If
-                    If CType(_Raw, Long) <> 0 Then .WriteElementString("raw", _SavedRaw.ToString)
+                    If CType(_SavedRaw, Long) <> 0 Then .WriteElementString("raw", _SavedRaw.ToString)
                 End If
 
                 .WriteEndElement()
