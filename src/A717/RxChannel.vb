@@ -198,9 +198,9 @@ Namespace A717
                 Return Me._BarkerCodes(SubFrame)
             End Get
             Set(ByVal Value As Short)
-                ' Codes is the same array as _BarkerCodes, not a copy. The element has already
-                ' changed before SetParams runs.
-                Dim Codes As Short() = Me._BarkerCodes
+                ' Codes is a copy of _BarkerCodes. The cached codes change only when SetParams
+                ' accepts the new values.
+                Dim Codes As Short() = CType(Me._BarkerCodes.Clone(), Short())
                 Codes(SubFrame) = Value
                 ' Sends all four codes, the word rate and the sync policy together. The card takes
                 ' the whole parameter block at once.
@@ -269,7 +269,7 @@ Namespace A717
                 ' Only another receive channel supplies codes, rate and policy; for other channel
                 ' types these keep their current values. Nothing is sent to the card here.
                 SetWordRate(RxChan.WordRate)
-                _BarkerCodes = CType(RxChan.BarkerCodes, Short())
+                _BarkerCodes = CType(CType(RxChan.BarkerCodes, Short()).Clone(), Short())
                 _SyncPolicy = RxChan.SyncPolicy
             End If
             For Each SubFrame In Source.SubFrames
