@@ -176,7 +176,7 @@ Namespace A717
             Dim Handle As AF_HANDLE = _HW.GetActiveHandle(True)
             Dim ErrCode As Integer
 
-            If (_HW.ActiveDevice Is Nothing) Or (_SetCollection.ActiveSet Is Nothing) Or (Number >= _HW.ActiveDevice.A717TxChannelCount) Then
+            If (_HW.ActiveDevice Is Nothing) OrElse (_SetCollection.ActiveSet Is Nothing) OrElse (Number >= _HW.ActiveDevice.A717TxChannelCount) Then
                 Return 0
             End If
 
@@ -785,18 +785,20 @@ Namespace A717
         Friend Sub SaveXML(ByRef xmlwr As Xml.XmlTextWriter)
             ' Items whose raw value and function reference are both 0 are not written. On load,
             ' the missing attributes convert to 0.
-            If _FunctionRef <> 0 OrElse _Raw <> 0 Then
+            Dim RawOut As Short = _Raw
+            If _HW.PersistSetValueChangesOnSave = False Then RawOut = _SavedRaw
+            If _FunctionRef <> 0 OrElse RawOut <> 0 Then
                 With xmlwr
                     .WriteStartElement("ti")
                     .WriteAttributeString("n", CStr(_Number))
                     ' Writes either the live value or the last saved one. In both cases the
-                    ' attribute is skipped when the live value is 0.
+                    ' attribute is skipped when the value written would be 0.
                     If _HW.PersistSetValueChangesOnSave = True Then
                         If _Raw <> 0 Then
                             .WriteAttributeString("raw", _Raw.ToString)
                         End If
                     Else
-                        If _Raw <> 0 Then
+                        If _SavedRaw <> 0 Then
                             .WriteAttributeString("raw", _SavedRaw.ToString)
                         End If
                     End If
