@@ -195,6 +195,7 @@ Public Class Word
             ' Zero and the one other listed code are both treated as a usable read. Any other
             ' value is passed to RaiseHardwareError and the counters keep their previous values.
             If RetVal <> 0 And RetVal <> -2147483639 Then
+                If RestoreRefresh Then _HW.RefreshEnabled = False
                 _HW.RaiseHardwareError(CStr(RetVal))
                 Exit Sub
             End If
@@ -304,7 +305,7 @@ Public Class Word
         End If
 
         'Word name
-        If params.IncludePackageDef And _Name <> "" Then xml.AppendFormat(" Name='{0}'", _Name)
+        If params.IncludePackageDef And _Name <> "" Then xml.AppendFormat(" Name='{0}'", System.Security.SecurityElement.Escape(_Name))
 
         'Raw word value
         If hexstr.Length > 3 Then
