@@ -109,11 +109,11 @@ Namespace Data
                 If _EnumText Is Nothing Then
                     Return ""
                 Else
-                    Dim ReturnValue As String
+                    Dim ReturnValue As String = ""
                     For Index As Integer = 0 To _EnumText.Length - 1
                         ReturnValue &= _EnumText(Index) & ";"
                     Next
-                    Return Mid(ReturnValue, 1, ReturnValue.Length - 1)
+                    Return Mid(ReturnValue, 1, Math.Max(ReturnValue.Length - 1, 0))
                 End If
             End Get
             Set(ByVal Value As String)
