@@ -278,8 +278,8 @@ Public Class PageGroup
     ''' BOTTOM at the last index.
     ''' </summary>
     Public Sub Move(ByVal Direction As MOVE_DIRECTION)
-        Dim Index As Integer = Me.Number
         If _HW.Package IsNot Nothing Then
+            Dim Index As Integer = Me.Number
             With _HW.Package.PageGroups
                 Select Case Direction
                     Case MOVE_DIRECTION.UP
