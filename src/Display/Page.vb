@@ -104,6 +104,7 @@ Public Class Page
             _CaptionForeColour = .CaptionForeColour
             _CaptionFont = .CaptionFont
             _Comment = .Comment
+            _DisplayErrorFlags = .DisplayErrorFlags
 
             Dim PageItem As PageItem.Base, CopyPageItem As PageItem.Base
             For Each CopyPageItem In Source.PageItems
