@@ -87,7 +87,7 @@ Namespace Display.PageItem
                 ' members must stay fixed for saved files to load.
                 .WriteAttributeString("type", CStr(_ControlType))
 
-                If _Text <> "" Then .WriteElementString("text", _Text)
+                If _Text <> "Button" Then .WriteElementString("text", _Text)
                 If _TextAlign <> ContentAlignment.MiddleCenter Then .WriteElementString("textalign", CStr(_TextAlign))
                 If Not _Font.Equals(_Parent.Font) Then .WriteElementString("font", fc.ConvertToString(_Font))
                 ' Size and location are always written, as "width,height" and "x,y", for example
