@@ -167,7 +167,7 @@ Namespace Display.PageItem
                 If Me._Text <> "" Then
                     .WriteElementString("text", _Text)
                 End If
-                If _TextAlign <> ContentAlignment.TopLeft Then
+                If _TextAlign <> ContentAlignment.MiddleCenter Then
                     .WriteElementString("textalign", CInt(_TextAlign))
                 End If
                 If _Font.Equals(_Parent.Font) = False Then
