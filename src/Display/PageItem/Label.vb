@@ -48,7 +48,7 @@ Namespace Display.PageItem
                 .WriteAttributeString("name", _Name)
                 .WriteAttributeString("type", CStr(_ControlType))
 
-                If Me._Text <> "" Then
+                If Me._Text <> "Label" Then
                     .WriteElementString("text", _Text)
                 End If
                 If _TextAlign <> ContentAlignment.TopLeft Then
