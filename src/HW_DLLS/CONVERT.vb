@@ -105,7 +105,8 @@ Public Class CONVERT
         ' With value Nothing the native call is skipped, so the function returns 0 and word keeps
         ' whatever the caller passed in.
         If value IsNot Nothing Then
-            ptr_value = Runtime.InteropServices.Marshal.StringToCoTaskMemAnsi(value)
+            ' Padded with nulls so the buffer holds at least STR_SZ bytes, the length passed below.
+            ptr_value = Runtime.InteropServices.Marshal.StringToCoTaskMemAnsi(value.PadRight(STR_SZ - 1, ChrW(0)))
             result = CV_Encode(type, conv, ptr_value, STR_SZ, word)
             ' The text is read back from the same buffer before it is freed, so whatever the
             ' native encoder leaves there replaces the caller's string.
