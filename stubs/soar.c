@@ -1017,7 +1017,7 @@ static int filter429all(AF_HANDLE handle, int flow, int channel, int log)
 }
 EXPORT int AF_A429RxLogFilterWord(AF_HANDLE handle, int32_t channel, AF_A429Word *word, BOOL32 log) { return filter429(handle, 0, channel, word, log); }
 EXPORT int AF_A429TxLogFilterWord(AF_HANDLE handle, int32_t channel, AF_A429Word *word, int32_t log) { return filter429(handle, 1, channel, word, log); }
-EXPORT int AF_A429RxLogFilterAll(AF_HANDLE handle, int32_t channel, BOOL32 log) { return filter429all(handle, 0, channel, log); }
+EXPORT int AF_A429RxLogFilterAll(AF_HANDLE handle, int32_t channel, int32_t log) { return filter429all(handle, 0, channel, log); }
 EXPORT int AF_A429TxLogFilterAll(AF_HANDLE handle, int32_t channel, int32_t log) { return filter429all(handle, 1, channel, log); }
 
 /* ------------------------------------------------------------------ ARINC 717 */
@@ -1143,7 +1143,7 @@ static int filter717all(AF_HANDLE handle, int flow, int channel, int log)
 }
 EXPORT int AF_A717RxLogFilterWord(AF_HANDLE handle, int32_t channel, AF_A717Word *word, BOOL32 log) { return filter717(handle, 0, channel, word, log); }
 EXPORT int AF_A717TxLogFilterWord(AF_HANDLE handle, int32_t channel, AF_A717Word *word, int32_t log) { return filter717(handle, 1, channel, word, log); }
-EXPORT int AF_A717RxLogFilterAll(AF_HANDLE handle, int32_t channel, BOOL32 log) { return filter717all(handle, 0, channel, log); }
+EXPORT int AF_A717RxLogFilterAll(AF_HANDLE handle, int32_t channel, int32_t log) { return filter717all(handle, 0, channel, log); }
 EXPORT int AF_A717TxLogFilterAll(AF_HANDLE handle, int32_t channel, int32_t log) { return filter717all(handle, 1, channel, log); }
 
 /* ------------------------------------------------------------------ MIL-STD-1553 bus controller */

@@ -402,7 +402,7 @@ Friend Class SOAR
     Private Shared Function AF_A429RxLogFilterWord(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByRef word As AF_A429Word, ByVal log As Boolean) As Integer
     End Function
     <DllImport("soar.dll", CharSet:=CharSet.Ansi, SetLastError:=True)> _
-    Private Shared Function AF_A429RxLogFilterAll(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log As Boolean) As Integer
+    Private Shared Function AF_A429RxLogFilterAll(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log As Integer) As Integer
     End Function
     <DllImport("soar.dll", CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Private Shared Function AF_A429RxPolicy(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log_errors As Integer, ByVal latest_errors As Integer) As Integer
@@ -534,7 +534,7 @@ Friend Class SOAR
     Private Shared Function AF_A717RxLogFilterWord(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByRef word As AF_A717Word, ByVal log As Boolean) As Integer
     End Function
     <DllImport("soar.dll", CharSet:=CharSet.Ansi, SetLastError:=True)> _
-    Private Shared Function AF_A717RxLogFilterAll(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log As Boolean) As Integer
+    Private Shared Function AF_A717RxLogFilterAll(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log As Integer) As Integer
     End Function
     <DllImport("soar.dll", CharSet:=CharSet.Ansi, SetLastError:=True)> _
     Private Shared Function AF_A717RxChannelParams(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByRef params As AF_A717RxParams) As Integer
@@ -958,7 +958,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
     Private Shared Function AF_USB_WriteFlush(ByVal handle As AF_HANDLE) As Integer
     End Function
     <DllImport("soar.dll", CharSet:=CharSet.Ansi, SetLastError:=True)> _
-    Private Shared Function AF_USB_Read(ByVal handle As AF_HANDLE, ByRef buf As IntPtr, ByVal length As Integer) As Integer
+    Private Shared Function AF_USB_Read(ByVal handle As AF_HANDLE, ByVal buf As IntPtr, ByVal length As Integer) As Integer
     End Function
 #End Region
 
@@ -1022,6 +1022,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
         Try
             Result = AF_EnumDevices(p, count)
         Catch ex As Exception
+            Marshal.FreeCoTaskMem(p)
             Return -1
         End Try
         If count > 0 And devs Is Nothing = False Then
@@ -1376,7 +1377,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
     End Function
     Shared Function WAF_A429RxLogFilterAll(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log As AF_LOG) As Integer
         Dim Result As Integer
-        Result = AF_A429RxLogFilterAll(handle, channel, log)
+        Result = AF_A429RxLogFilterAll(handle, channel, CInt(log))
         Return Result
     End Function
     Shared Function WAF_A429RxPolicy(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log_errors As Integer, ByVal latest_errors As Integer) As Integer
@@ -1501,7 +1502,7 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
     End Function
     Shared Function WAF_A717RxLogFilterAll(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal log As AF_LOG) As Integer
         Dim Result As Integer
-        Result = AF_A717RxLogFilterAll(handle, channel, log)
+        Result = AF_A717RxLogFilterAll(handle, channel, CInt(log))
         Return Result
     End Function
     Shared Function WAF_A717RxChannelParams(ByVal handle As AF_HANDLE, ByVal channel As Integer, ByVal params As AF_A717RxParams) As Integer
@@ -1802,10 +1803,13 @@ Private Shared Function AF_1553RTData(ByVal handle As AF_HANDLE, ByVal channel A
     End Function
 
     Shared Function WAF_USB_Read(ByVal handle As AF_HANDLE, ByVal buf() As Byte, ByVal len As Integer) As Integer
-        Dim p As Integer
-        Dim hand As GCHandle = GCHandle.Alloc(p, GCHandleType.Pinned)
-        Dim ptr As IntPtr = hand.AddrOfPinnedObject()
-        Return AF_USB_Read(handle, ptr, len)
+        Dim hand As GCHandle = GCHandle.Alloc(buf, GCHandleType.Pinned)
+        Try
+            Dim ptr As IntPtr = hand.AddrOfPinnedObject()
+            Return AF_USB_Read(handle, ptr, len)
+        Finally
+            hand.Free()
+        End Try
 
     End Function
 
