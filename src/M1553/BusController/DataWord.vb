@@ -95,7 +95,8 @@ Public Class DataWord
         With xmlwr
             ' Words with raw 0 and GOOD parity are not written, so a missing dataword element
             ' stands for raw 0 and GOOD parity.
-            If Not CInt(Me._Raw) = 0 Or Not Me._Parity = PARITY.GOOD Then
+            If (Me._HW.PersistSetValueChangesOnSave AndAlso (Not CInt(Me._Raw) = 0 Or Not Me._Parity = PARITY.GOOD)) OrElse _
+               (Not Me._HW.PersistSetValueChangesOnSave AndAlso (Not CInt(Me._SavedRaw) = 0 Or Not Me._SavedParity = PARITY.GOOD)) Then
                 .WriteStartElement("dataword")
                 .WriteAttributeString("number", Me._WordNumber)
                 ' When set, current values are written. Otherwise the saved snapshot is written.
@@ -104,8 +105,8 @@ Public Class DataWord
                     If Not Me._Parity = PARITY.GOOD Then .WriteAttributeString("parity", Me._Parity)
                     If Not CInt(Me._Raw) = 0 Then .WriteAttributeString("raw", CStr(Me._Raw))
                 Else
-                    If Not Me._Parity = PARITY.GOOD Then .WriteAttributeString("parity", Me._SavedParity)
-                    If Not CInt(Me._Raw) = 0 Then .WriteAttributeString("raw", CStr(Me._SavedRaw))
+                    If Not Me._SavedParity = PARITY.GOOD Then .WriteAttributeString("parity", Me._SavedParity)
+                    If Not CInt(Me._SavedRaw) = 0 Then .WriteAttributeString("raw", CStr(Me._SavedRaw))
                 End If
                 .WriteEndElement()
             End If
