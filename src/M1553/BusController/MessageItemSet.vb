@@ -631,7 +631,9 @@ Namespace M1553.BusController
                 ElseIf Number = _Channel.BusController.Sets._LastActiveSet Then
                     Set_To_Update = _Channel.BusController.Sets._CurrentHWSet
                 Else
-                    ' Nothing to do as set is neither active nor running
+                    ' No hardware slot holds this set, so only the stored values change
+                    _IntermessageGap = IntermessageGap
+                    _MinorCyclePeriod = MinorCyclePeriod
                     GoTo endsub
                 End If
 
@@ -697,8 +699,17 @@ endsub:
 
         Public Sub Delete() Implements ISet.Delete
 
+            Dim m_number As Integer = Number
+
             ' Remove from parent collection
             _Channel.BusController.Sets.Remove(Me)
+
+            ' Keep _LastActiveSet pointing at the same set after the positions shift
+            If m_number = _Channel.BusController.Sets._LastActiveSet Then
+                _Channel.BusController.Sets._LastActiveSet = -1
+            ElseIf m_number >= 0 And m_number < _Channel.BusController.Sets._LastActiveSet Then
+                _Channel.BusController.Sets._LastActiveSet -= 1
+            End If
 
             ' If removed set was an active set (it should be immediatly before 
             '   deletion unless a "glide" between two active sets has been
