@@ -39,7 +39,9 @@ Public Class SequenceItem
         Get
             Dim total As Double = 0
             For i As Integer = 0 To Me.Number
-                total += Me._MinorCycle(i).TransmitItem.TransmitTime
+                If Not Me._MinorCycle(i).TransmitItem Is Nothing Then
+                    total += Me._MinorCycle(i).TransmitItem.TransmitTime
+                End If
             Next
             If total <= Me._MinorCycle._Set.MinorCyclePeriod Then
                 Return True
@@ -132,6 +134,11 @@ Public Class SequenceItem
     ''' count, so the copy never shares the source's transmit item.
     ''' </summary>
     Public Sub Copy(ByVal Source As SequenceItem)
+        If Source.TransmitItem Is Nothing Then
+            Me._TransmitItem = Nothing
+            Me._Bus = Source.Bus
+            Exit Sub
+        End If
         With Source
             'Create the source
             Dim source_item As BaseMessage
