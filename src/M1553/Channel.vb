@@ -502,9 +502,8 @@ Namespace M1553
                 .WriteAttributeString("filtered", _Filtered)
 
                 If _ExtendedProperties <> 0 Then .WriteElementString("extendedproperties", CStr(_ExtendedProperties))
-                ' A zero amplitude is not written, so on load the field keeps its current value
-                ' (100 on a new channel).
-                If _Amplitude <> 0 Then .WriteElementString("amplitude", CStr(_Amplitude))
+                ' The amplitude is always written, so a zero value is restored on load.
+                .WriteElementString("amplitude", CStr(_Amplitude))
                 ' 0 is the default, so it is omitted.
                 If _ModeCodeSubAddress <> 0 Then .WriteElementString("modecodesubaddress", CStr(_ModeCodeSubAddress))
                 If _Comment <> "" Then .WriteElementString("comment", _Comment)
