@@ -88,7 +88,7 @@ Public Class DataItem
 		' Apostrophes in the name become backquotes because the attribute is delimited with single
 		' quotes.
 		xml.AppendFormat("<DI Name='{0}' W='{1}' V='{2}' DV='{3}'", Name.Replace("'", "`"), wordnum, _Value.Value(0), _Value.DisplayValue)
-		If Units <> "" Then xml.AppendFormat(" U='{0}'", Units)
+		If Units <> "" Then xml.AppendFormat(" U='{0}'", System.Security.SecurityElement.Escape(Units))
 		xml.Append("/>")
 	End Sub
 
