@@ -268,6 +268,9 @@ Public Class TxMessage
                 End If
 
             Else
+                If HadRefresh Then
+                    _HW.RefreshEnabled = False
+                End If
                 _HW.RaiseHardwareError(RetVal)
                 Exit Sub
             End If
