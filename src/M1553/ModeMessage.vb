@@ -308,6 +308,7 @@ Namespace M1553
                     ' raised and the message keeps its previous values.
                     If retcode <> 0 And retcode <> &H80000009 Then
                         _HW.RaiseHardwareError(retcode)
+                        If RefreshEnabled = True Then _HW.RefreshEnabled = False
                         Exit Sub
                     End If
 
@@ -387,7 +388,7 @@ Namespace M1553
             If params.IncludeCount Then xml.AppendFormat(" O='{0}'", _MsgCount)
             If _Parity = PARITY.BAD Then xml.Append(" P='BAD'")
             If _ManchesterError = True Then xml.Append(" E='1'")
-            If params.IncludePackageDef AndAlso _Name <> "" Then xml.AppendFormat(" Name='{0}'", _Name)
+            If params.IncludePackageDef AndAlso _Name <> "" Then xml.AppendFormat(" Name='{0}'", System.Security.SecurityElement.Escape(_Name))
             xml.Append(">")
             xml.Append(vbCrLf)
 
@@ -453,7 +454,8 @@ Namespace M1553
                     Dim retcode As Integer = HW_DLLS.SOAR.WAF_1553BMLogFilterMessage_Mode(Handle, _RT._Channel.Number, ModeMsg, Logging)
 
                     .direction = False
-                    retcode = HW_DLLS.SOAR.WAF_1553BMLogFilterMessage_Mode(Handle, _RT._Channel.Number, ModeMsg, Logging)
+                    Dim retcode2 As Integer = HW_DLLS.SOAR.WAF_1553BMLogFilterMessage_Mode(Handle, _RT._Channel.Number, ModeMsg, Logging)
+                    If retcode = 0 Then retcode = retcode2
 
                     If retcode <> 0 Then Return retcode
                 End With
