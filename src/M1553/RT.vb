@@ -431,6 +431,9 @@ Public Class RT
             ' counters and statuses stay as before.
             If RetVal <> 0 Then
                 _HW.RaiseHardwareError(CStr(RetVal))
+                If AutoEnableRefresh Then
+                    _HW.RefreshEnabled = False
+                End If
                 Exit Sub
             End If
 
@@ -676,7 +679,9 @@ Public Class RT
             ' call to the card.
             _Emulated = .Emulated
             _EmulatedBusHalf = .EmulatedBusHalf
-            _EmulatedStatusWord = .EmulatedStatusWord
+            If Not (_EmulatedStatusWord Is Nothing) AndAlso Not (.EmulatedStatusWord Is Nothing) Then
+                _EmulatedStatusWord.LoadRawStatusWord(CType(.EmulatedStatusWord.Raw, Integer))
+            End If
             _EmulatedWrapAroundSA = .EmulatedWrapAroundSA
             _EmulatedWillAcceptDBC = .EmulatedWillAcceptDBC
             _Comment = .Comment
