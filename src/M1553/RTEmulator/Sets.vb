@@ -522,7 +522,15 @@ Namespace M1553.RTEmulator
         Public Sub Delete() Implements ISet.Delete
             ' The set is removed before a replacement is chosen, so index 0 is never the deleted
             ' set. Removing the last set leaves no set active.
+            Dim idx As Integer = Number
             _RT.EmulationSets.Remove(Me)
+            If idx >= 0 Then
+                If _RT.EmulationSets._LastActiveSet = idx Then
+                    _RT.EmulationSets._LastActiveSet = -1
+                ElseIf _RT.EmulationSets._LastActiveSet > idx Then
+                    _RT.EmulationSets._LastActiveSet -= 1
+                End If
+            End If
             If _Active And _RT.EmulationSets.Count > 0 Then
                 _RT.EmulationSets.Set(0).MakeActive()
             End If
