@@ -151,6 +151,7 @@ Namespace M1553
                 ' through and handled like a normal read.
                 If nRet <> 0 And nRet <> -2147483639 Then
                     _HW.RaiseHardwareError(CStr(nRet))
+                    If StartedHere Then _HW.RefreshEnabled = False
                     Exit Sub
                 End If
 
