@@ -189,7 +189,7 @@ Public Class Package
             Exit Property
 
 Err_Handler:
-            Return False
+            Return True
         End Get
     End Property
 
@@ -1512,6 +1512,8 @@ Err_Handler:
                                                     ModeCodeMsg = RxSA.ModeMessages(CType(WordRow.Item("Index"), M1553.MODE_CODES))
                                                     If WordRow.Item("Index") = M1553.MODE_CODES.TRANSMIT_BIT_WORD Then
                                                         WordIndex = 1
+                                                    Else
+                                                        WordIndex = 0
                                                     End If
 
                                                     If Not ModeCodeMsg(CStr(DIRow.Item("ID"))) Is Nothing Then
@@ -1795,6 +1797,7 @@ Err_Handler:
                                                                 Select Case ActionDefn
                                                                     Case "ChangeSet"
                                                                         'Format is: ChangeSet(transmission def id, set id)
+                                                                        TxSA = Nothing
                                                                         SequenceNo = _Package.GetRow(Zeus_Data.Global.TABLENAME.M_BC_SET, CLng(Mid(ActionParam, InStr(ActionParam, ",") + 1)))
                                                                         RTNo = _Package.GetRows(Zeus_Data.Global.TABLENAME.M_A429_CHANNEL, "TransmissionDefID = " & CLng(Mid(ActionParam, 1, InStr(ActionParam, ",") - 1)), "")
                                                                         If RTNo.Length = 0 Then
