@@ -478,7 +478,7 @@ Public Class DataItem
         ' Attributes are single-quoted, so apostrophes in the name are swapped for backticks to
         ' keep the attribute closed.
         xml.AppendFormat("<DI Name='{0}' V='{1}' DV='{2}'", Name.Replace("'", "`"), _Value(SDI).Value(0), _Value(SDI).DisplayValue(0))
-        If Me.Units <> "" Then xml.AppendFormat(" U='{0}'", Units)
+        If Me.Units <> "" Then xml.AppendFormat(" U='{0}'", System.Security.SecurityElement.Escape(Units))
         xml.Append("/>")
     End Sub
 

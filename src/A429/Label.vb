@@ -368,9 +368,9 @@ Namespace A429
         ' The SDI label name is appended only when SDIs are specified and the caller asked for SDI
         ' output.
         If params.IncludeSDI = True And _SDISpecified = True Then
-          xml.AppendFormat(" Name='{0} > {1}'", _Name, _SDILabelCollection(SDI).Name)
+          xml.AppendFormat(" Name='{0} > {1}'", System.Security.SecurityElement.Escape(_Name), System.Security.SecurityElement.Escape(_SDILabelCollection(SDI).Name))
         Else
-          xml.AppendFormat(" Name='{0}'", _Name)
+          xml.AppendFormat(" Name='{0}'", System.Security.SecurityElement.Escape(_Name))
         End If
       End If
 

@@ -69,9 +69,9 @@ Public Class DataItem : Inherits DorbeRen.Data.BaseDataItem
 
     Public Sub Serialise(ByRef xml As System.Text.StringBuilder)
         ' Apostrophes in the name become backticks because the attribute values are delimited by
-        ' single quotes. Raw value, display value and units are written as they are.
+        ' single quotes. Raw value and display value are written as they are.
         xml.AppendFormat("<DI Name='{0}' V='{1}' DV='{2}'", Name.Replace("'", "`"), _Value.Raw, _Value.DisplayValue)
-        If Units <> "" Then xml.AppendFormat(" U='{0}'", Units)
+        If Units <> "" Then xml.AppendFormat(" U='{0}'", System.Security.SecurityElement.Escape(Units))
         xml.Append("/>")
     End Sub
 

@@ -312,7 +312,7 @@ Public Class TxMessage
                 xml.Append(" E='1'")
             End If
             If params.IncludePackageDef And _Name <> "" Then
-                xml.AppendFormat(" Name='{0}'", _Name)
+                xml.AppendFormat(" Name='{0}'", System.Security.SecurityElement.Escape(_Name))
             End If
             xml.Append(">")
             xml.Append(vbCrLf)
