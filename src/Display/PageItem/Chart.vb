@@ -177,7 +177,7 @@ Public Class Chart
             .WriteAttributeString("name", _Name)
             .WriteAttributeString("type", _ControlType)
 
-            If _Text <> "" Then .WriteElementString("text", _Text)
+            If _Text <> "Chart" Then .WriteElementString("text", _Text)
             ' 32 is ContentAlignment.MiddleCenter, the constructor's default.
             If _TextAlign <> 32 Then .WriteElementString("textalign", _TextAlign)
             If Not _Font.Equals(_Parent.Font) Then .WriteElementString("font", FontConverter.ConvertToString(_Font))
