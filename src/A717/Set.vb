@@ -179,7 +179,16 @@ Public Class [Set]
     End Sub
 
     Public Sub Delete() Implements ISet.Delete
+        Dim Index As Integer = Number
         _TxChannel.Sets.Remove(Me)
+        ' _LastActiveSet keeps naming the same set once the sets after this one move up.
+        With _TxChannel.Sets
+            If Index = ._LastActiveSet Then
+                ._LastActiveSet = -1
+            ElseIf Index >= 0 And Index < ._LastActiveSet Then
+                ._LastActiveSet -= 1
+            End If
+        End With
         ' The first remaining set takes over when the active one goes.
         If _Active And _TxChannel.Sets.Count > 0 Then _TxChannel.Sets(0).MakeActive()
     End Sub
