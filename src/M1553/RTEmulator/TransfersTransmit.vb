@@ -806,14 +806,13 @@ Namespace M1553.RTEmulator
                         .WriteAttributeString("modecode", _ModeCode)
                     End If
                     ' With PersistSetValueChangesOnSave off, the copy from SaveValue is written
-                    ' instead of the live value. Whether each attribute is written still depends
-                    ' on the live value.
+                    ' instead of the live value.
                     If _HW.PersistSetValueChangesOnSave Then
                         If _Parity <> PARITY.GOOD Then .WriteAttributeString("parity", _Parity)
                         If _Raw <> 0 Then .WriteAttributeString("raw", _Raw.ToString)
                     Else
-                        If _Parity <> PARITY.GOOD Then .WriteAttributeString("parity", _SavedParity)
-                        If _Raw <> 0 Then .WriteAttributeString("raw", _SavedRaw.ToString)
+                        If _SavedParity <> PARITY.GOOD Then .WriteAttributeString("parity", _SavedParity)
+                        If _SavedRaw <> 0 Then .WriteAttributeString("raw", _SavedRaw.ToString)
                     End If
                     .WriteEndElement()
                 End If
