@@ -262,6 +262,9 @@ Public Class A429Tests
       ' words past the minor cycle are not sent
       Assert.Equal(LABEL_STATUS.DATA_RECEIVED, hw.A429_RxChannels(0).Labels(14).Status)
       Assert.Equal(LABEL_STATUS.NO_DATA_RECEIVED, hw.A429_RxChannels(0).Labels(15).Status)
+      ' a raw word given as an Integer with bit 31 set keeps its data bits
+      Assert.Equal(0, ti.SetValue(&H80345600))
+      Assert.Equal(&H345400UI, ti.Raw And &H1FFFFC00UI)
     Finally
       Finish(hw)
     End Try

@@ -118,6 +118,10 @@ Public Class A717Tests
       s1(SF2)(6).SyncPattern = SYNC_PATTERN.SP_101
       tx.Sets(1).MakeActive()
       tx.Sets(1).Comment = "second"
+      ' with live changes not persisted, the saved values are written even where the live one is 0
+      hw.PersistSetValueChangesOnSave = False
+      s1.SaveValues() : tx.Sets(1).SaveValues()
+      Assert.Equal(0, ti.SetValue(0S))
       Assert.Equal(0, hw.Package.Save(path))
 
       Dim hw2 As New HW()
@@ -218,10 +222,12 @@ Public Class A717Tests
       Assert.Equal(2, tx2.Sets.Count)
       Assert.Equal(4095S, tx2.Sets(1).TransmitItems(69).Raw)
       Assert.True(tx2.Sets(0).Active)
-      ' copying an Rx channel keeps its data items' MSB weight
+      ' copying an Rx channel keeps its data items' MSB weight, and the copy's barker codes are its own
       Dim rx2 As RxChannel = hw.A717_RxChannels.Add("RX1")
       rx2.Copy(hw.A717_RxChannels(0))
       Assert.Equal(2048.0, rx2.Words(SF2, 5)(0).MSBWeight)
+      rx2.BarkerCode(SF2) = &H123S
+      Assert.NotEqual(&H123S, hw.A717_RxChannels(0).BarkerCode(SF2))
     Finally
       Finish(hw)
     End Try

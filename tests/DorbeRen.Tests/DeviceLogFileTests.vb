@@ -266,6 +266,13 @@ Public Class DeviceLogFileTests
     Assert.Equal("Exported", doc.DocumentElement.GetAttribute("Type"))
     Assert.True(doc.SelectSingleNode("/Log/Messages").ChildNodes.Count > 1)
     Assert.Equal(HW_STATE.IDLE, hw.State)
+    ' names with markup characters are escaped in the exported definitions
+    hw.A429_RxChannels(0).Labels(LBL).Name = "Alt & <Hdg>"
+    ev.Clear()
+    lf.StartConversion(CV_TYPE.EXPORT, x, CV_PARAMS.INC_PACKAGE_DEF)
+    WaitFor(stopped)
+    doc.Load(x)
+    Assert.NotNull(doc.SelectSingleNode("//*[@Name='Alt & <Hdg>']"))
     ev.Clear()
     lf.StartConversion(CV_TYPE.SAMPLE, x, 0, 100)
     WaitFor(stopped)

@@ -196,6 +196,7 @@ Public Class DisplayTests
       Dim w5 As A717.Word = hw.A717_RxChannels(0).Words(A717.SUBFRAME_TYPE.SUBFRAME_2, 5)
       CType(btn.Actions.Add(Display.ACTION_TYPE.CHANGE_DATAITEM), Act.ChangeDataItem).DataItem = w5.DataItems(0)
       btn.Actions.CheckValidity()
+      btn.Text = ""
       Dim expect As String = "Make Active A429 Set: S2;Goto Page: Other;Execute: report.bat A&B;Hide Page Item: tb;" & _
         "Start Logging;Change M1553 Data Item: Spd (42);Change A717 Data Item: W5 ();"
       Assert.Equal(expect, Texts(btn))
@@ -205,6 +206,7 @@ Public Class DisplayTests
       g = hw.Package(0)
       btn = g(0).PageItems(1)
       Assert.Equal(expect, Texts(btn))
+      Assert.Equal("", btn.Text)
       Assert.Same(hw.A429_TxChannels(0).Sets(1), CType(btn(0), Act.ChangeSet).Set)
       Assert.Same(g(1), CType(btn(1), Act.GotoPage).Page)
       Assert.Same(g(0).PageItems(0), CType(btn(3), Act.ChangePageItem).PageItemToChange)

@@ -155,6 +155,10 @@ Public Class M1553Tests
       ch(5).EmulatedStatusWord.TerminalFlag = True
       ch(5)(3).DataWords.WordName(1) = "DistHi"
       ch.BusController.Sets.Add("S2", 2).MinorCyclePeriod = 40
+      ' with live changes not persisted, a saved word is written even when the live one is 0
+      hw.PersistSetValueChangesOnSave = False
+      ch.BusController(0).SaveValues() : ch(5).EmulationSets(0).SaveValues()
+      Assert.Equal(0, ch.BusController(0).TransmitItems(0).SetValue(2, 0, PARITY.GOOD))
       Assert.Equal(0, hw.Package.Save(f))
       hw.ActiveDevice.Close()
       hw = New HW()
@@ -271,6 +275,9 @@ Public Class M1553Tests
       Dim s3 As BC.Set = ch.BusController.Sets.Add("S3", 1)
       Dim ti3 As BC.TransmitItem = s3.TransmitItems.Add(Nothing, r(3), PARITY.GOOD, 1)
       s3(0).SequenceItems.Add(ti3)
+      Dim s4 As BC.Set = ch.BusController.Sets.Add("S4", 1)
+      s4(0).SequenceItems.Add(s4.TransmitItems.Add(Nothing, r(3), PARITY.GOOD, 1))
+      Assert.Equal(0, s4.TransmitItems(0).SetValue(0, speed, "555", PARITY.GOOD))
       Assert.Equal(0, s2.MakeActive())
       Assert.Equal(0, s1.MakeActive())
       Assert.False(s2.Active)
@@ -282,6 +289,8 @@ Public Class M1553Tests
       Assert.Equal(12.0, ch.RTEmulator.RTResponseTime)
       ' a set neither running nor last run changes in memory only
       Assert.Equal(0, ti3.SetValue(0, speed, "777", PARITY.GOOD))
+      s2.MinorCyclePeriod = 30
+      Assert.Equal(30, s2.MinorCyclePeriod)
       Assert.Equal("1234", Shown(hw, speed))
       Assert.Equal(0, s3.MakeActive())
       Assert.Equal("777", Shown(hw, speed))
@@ -290,6 +299,11 @@ Public Class M1553Tests
       Assert.Equal("777", Shown(hw, speed))
       Assert.Equal(0, s1.MakeActive())
       Assert.Equal("1111", Shown(hw, speed))
+      ' deleting a set before the one left behind: the set that moves into its number still loads
+      s2.Delete()
+      Assert.Equal(0, s4.MakeActive())
+      Assert.Equal("555", Shown(hw, speed))
+      Assert.Equal(0, s1.MakeActive())
       ' RT emulator: set 2 goes to hardware buffer 1, and live updates follow it there
       Assert.Equal(0, e3.MakeActive())
       Assert.Equal(0, e3.Messages(4).SetValue(0, temp, "42", PARITY.GOOD))
