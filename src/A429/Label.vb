@@ -252,7 +252,7 @@ Namespace A429
 
         ' Besides zero, this one return code is let through to the recording below. Every other
         ' non-zero code goes to RaiseHardwareError, and the previous values are left as they were.
-        If ((RetVal <> 0) And (RetVal <> -2147483639)) Then
+        If ((RetVal <> 0) And (RetVal <> HW_DLLS.SOAR.AF_ERROR.AF_ERROR_NO_DATA)) Then
           If ENABLE_RESET Then _HW.RefreshEnabled = False
           _HW.RaiseHardwareError(CStr(RetVal))
           Exit Sub

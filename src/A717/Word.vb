@@ -194,7 +194,7 @@ Public Class Word
 
             ' Zero and the one other listed code are both treated as a usable read. Any other
             ' value is passed to RaiseHardwareError and the counters keep their previous values.
-            If RetVal <> 0 And RetVal <> -2147483639 Then
+            If RetVal <> 0 And RetVal <> HW_DLLS.SOAR.AF_ERROR.AF_ERROR_NO_DATA Then
                 If RestoreRefresh Then _HW.RefreshEnabled = False
                 _HW.RaiseHardwareError(CStr(RetVal))
                 Exit Sub

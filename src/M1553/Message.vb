@@ -156,7 +156,7 @@ Public Class TxMessage
 
             ' This second return code is also treated as success, so its message data is decoded
             ' the same way as for a 0 return.
-            If RetVal = 0 Or RetVal = -2147483639 Then
+            If RetVal = 0 Or RetVal = HW_DLLS.SOAR.AF_ERROR.AF_ERROR_NO_DATA Then
                 _Age = Convert.ToInt64(Message.age)
                 _MsgCount = Convert.ToInt64(Message.count)
                 _LastInterval = Convert.ToInt64(Message.last_interval)

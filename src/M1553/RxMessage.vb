@@ -149,7 +149,7 @@ Namespace M1553
                 ' Any other non-zero return is raised as a hardware error and leaves every value
                 ' from the previous refresh in place. The one extra code listed here is let
                 ' through and handled like a normal read.
-                If nRet <> 0 And nRet <> -2147483639 Then
+                If nRet <> 0 And nRet <> HW_DLLS.SOAR.AF_ERROR.AF_ERROR_NO_DATA Then
                     _HW.RaiseHardwareError(CStr(nRet))
                     If StartedHere Then _HW.RefreshEnabled = False
                     Exit Sub

@@ -178,8 +178,7 @@ Public Class Chart
             .WriteAttributeString("type", _ControlType)
 
             If _Text <> "Chart" Then .WriteElementString("text", _Text)
-            ' 32 is ContentAlignment.MiddleCenter, the constructor's default.
-            If _TextAlign <> 32 Then .WriteElementString("textalign", _TextAlign)
+            If _TextAlign <> ContentAlignment.MiddleCenter Then .WriteElementString("textalign", _TextAlign)
             If Not _Font.Equals(_Parent.Font) Then .WriteElementString("font", FontConverter.ConvertToString(_Font))
             .WriteElementString("size", _Size.Width & "," & _Size.Height)
             .WriteElementString("location", _Location.X & "," & _Location.Y)
