@@ -287,7 +287,7 @@ Namespace A429
 
         Public Function SetValue(ByVal RawValue As Integer, Optional ByVal SSM As SSM_VALUES = SSM_VALUES.SSM_ANY, Optional ByVal Parity As TX_PARITY = TX_PARITY.SET_PARITY) As Integer
             ' A negative RawValue is taken as its 32-bit two's complement pattern.
-            Dim r As Integer = SetValue(CUInt(CLng(RawValue) And &HFFFFFFFFL), SSM, Parity)
+            Dim r As Integer = SetValue(CUInt(RawValue And &HFFFFFFFFL), SSM, Parity)
             If r Then
                 Return r
             End If

@@ -680,7 +680,7 @@ Public Class RT
             _Emulated = .Emulated
             _EmulatedBusHalf = .EmulatedBusHalf
             If Not (_EmulatedStatusWord Is Nothing) AndAlso Not (.EmulatedStatusWord Is Nothing) Then
-                _EmulatedStatusWord.LoadRawStatusWord(CType(.EmulatedStatusWord.Raw, Integer))
+                _EmulatedStatusWord.LoadRawStatusWord(.EmulatedStatusWord.Raw)
             End If
             _EmulatedWrapAroundSA = .EmulatedWrapAroundSA
             _EmulatedWillAcceptDBC = .EmulatedWillAcceptDBC
