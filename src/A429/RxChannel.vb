@@ -585,10 +585,10 @@ Public Class SDILabel : Inherits BaseLabel
             Else
                 Rtn = WAF_A429TxLatestWord(Handle, _Channel.Number, Word)
             End If
-            ' Only zero and &H80000009 count as success. Any other return is raised as a hardware
-            ' error and the cached fields keep their previous values. With &H80000009 the fields
-            ' are still copied from Word.
-            If (Rtn <> 0) And (Rtn <> &H80000009) Then
+            ' Only zero and AF_ERROR_NO_DATA count as success. Any other return is raised as a
+            ' hardware error and the cached fields keep their previous values. With AF_ERROR_NO_DATA
+            ' the fields are still copied from Word.
+            If (Rtn <> 0) And (Rtn <> HW_DLLS.SOAR.AF_ERROR.AF_ERROR_NO_DATA) Then
                 _HW.RaiseHardwareError(CStr(Rtn))
                 Exit Sub
             End If

@@ -304,9 +304,9 @@ Namespace M1553
                     .direction = CBool(_Flow)
 
                     Dim retcode As Integer = HW_DLLS.SOAR.WAF_1553BMLatestMessage_Mode(Handle, _RT._Channel.Number, ModeMsg)
-                    ' A return of &H80000009 is let through like 0; any other nonzero code is
+                    ' A return of AF_ERROR_NO_DATA is let through like 0; any other nonzero code is
                     ' raised and the message keeps its previous values.
-                    If retcode <> 0 And retcode <> &H80000009 Then
+                    If retcode <> 0 And retcode <> HW_DLLS.SOAR.AF_ERROR.AF_ERROR_NO_DATA Then
                         _HW.RaiseHardwareError(retcode)
                         If RefreshEnabled = True Then _HW.RefreshEnabled = False
                         Exit Sub
