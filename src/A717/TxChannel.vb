@@ -785,9 +785,7 @@ Namespace A717
         Friend Sub SaveXML(ByRef xmlwr As Xml.XmlTextWriter)
             ' Items whose raw value and function reference are both 0 are not written. On load,
             ' the missing attributes convert to 0.
-            Dim RawOut As Short = _Raw
-            If _HW.PersistSetValueChangesOnSave = False Then RawOut = _SavedRaw
-            If _FunctionRef <> 0 OrElse RawOut <> 0 Then
+            If _FunctionRef <> 0 OrElse If(_HW.PersistSetValueChangesOnSave, _Raw, _SavedRaw) <> 0 Then
                 With xmlwr
                     .WriteStartElement("ti")
                     .WriteAttributeString("n", CStr(_Number))
