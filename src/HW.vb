@@ -1005,8 +1005,8 @@ Public Class HW
         CommandBuffer(0) = 240
         CommandBuffer(1) = 240
         ' Only the first 1553 channel's ExtendedProperties is consulted. Bit value 1 selects byte
-        ' 1, otherwise 0.
-        If (_M1553Channels(0).ExtendedProperties And 1) <> 0 Then
+        ' 1; otherwise, or with no 1553 channel, 0.
+        If _M1553Channels.Count > 0 AndAlso (_M1553Channels(0).ExtendedProperties And 1) <> 0 Then
           CommandBuffer(2) = 1
         Else
           CommandBuffer(2) = 0

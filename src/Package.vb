@@ -1502,7 +1502,7 @@ Err_Handler:
                                                     WordRow = _Package.GetParentRow(Zeus_Data.Global.TABLENAME.M_1553_DATAITEM, CLng(DIRow.Item("ID")))
 
                                                     'Set the parity
-                                                    If Label_Data.Item("Parity") = "Even" Then
+                                                    If Label_Data.Item("Parity") = "Odd" Then
                                                         BCParity = PARITY.GOOD
                                                     Else
                                                         BCParity = PARITY.BAD
@@ -1532,7 +1532,7 @@ Err_Handler:
                                                     WordRow = _Package.GetParentRow(Zeus_Data.Global.TABLENAME.M_1553_DATAITEM, CLng(DIRow.Item("ID")))
 
                                                     'Set the parity
-                                                    If Label_Data.Item("Parity") = "Even" Then
+                                                    If Label_Data.Item("Parity") = "Odd" Then
                                                         BCParity = PARITY.GOOD
                                                     Else
                                                         BCParity = PARITY.BAD

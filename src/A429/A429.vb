@@ -708,11 +708,13 @@ Public Class SequenceItem
     Public Sub Copy(ByVal Source As SequenceItem)
 
         With Source
-            Dim NewTransmitItem As TransmitItem
-            ' Needs Source.TransmitItem to be set. The new word uses this channel's label with the
-            ' same number.
-            NewTransmitItem = _MinorCycle.Set.TransmitItems.Add(_MinorCycle.Set.Channel.Item(.TransmitItem.Label.Number), .TransmitItem.SDI, .TransmitItem.SSM, CLng(.TransmitItem.Raw))
-            NewTransmitItem.Parity = .TransmitItem.Parity
+            Dim NewTransmitItem As TransmitItem = Nothing
+            ' A source with no transmit item gives a copy with none. The new word uses this
+            ' channel's label with the same number.
+            If .TransmitItem IsNot Nothing Then
+                NewTransmitItem = _MinorCycle.Set.TransmitItems.Add(_MinorCycle.Set.Channel.Item(.TransmitItem.Label.Number), .TransmitItem.SDI, .TransmitItem.SSM, CLng(.TransmitItem.Raw))
+                NewTransmitItem.Parity = .TransmitItem.Parity
+            End If
 
             _TransmitItem = NewTransmitItem
             _FunctionRef = .FunctionRef
@@ -732,8 +734,8 @@ Public Class SequenceItem
     Friend Sub SaveXML(ByRef xmlwr As XmlTextWriter)
         With xmlwr
             .WriteStartElement("sequenceitem")
-            ' Requires a bound transmit item. Its index in the set's transmit items is stored.
-            .WriteAttributeString("transmititem", _TransmitItem.Number)
+            ' The index in the set's transmit items is stored, -1 for no transmit item.
+            .WriteAttributeString("transmititem", If(_TransmitItem Is Nothing, -1, _TransmitItem.Number))
             ' Function attributes are only written when a function is set.
             If _FunctionType <> Device.FUNCTION_SEQ_TYPE.FUNCTION_NONE Then
                 .WriteAttributeString("funcref", _FunctionRef)

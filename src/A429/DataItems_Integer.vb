@@ -19,7 +19,7 @@ Public Class DataSource
 
     Public Overrides ReadOnly Property Editable() As Boolean
         Get
-            With CType(_Message, Label)
+            With CType(_Message, BaseLabel)
                 ' Only transmitted labels are editable; any other flow falls through and returns
                 ' False.
                 If .Flow = FLOW_TYPE.TX Then Return True
@@ -168,11 +168,11 @@ Public Class DataSource
                         MaxDisplayValue = "4294967295"
                     Case A429.DataSource.DISPLAY_TYPE.SSM
                         MinValue = 0
-                        MinDisplayValue = CType(_Message, Label).SSMName(CType(0, SSM_VALUES))
+                        MinDisplayValue = If(TypeOf _Message Is SDILabel, CType(_Message, SDILabel).Label, CType(_Message, Label)).SSMName(CType(0, SSM_VALUES))
                         ' The SSM field is treated as taking the four values 0 to 3; the display
                         ' ends use the label's text for those values.
                         MaxValue = 3
-                        MaxDisplayValue = CType(_Message, Label).SSMName(CType(3, SSM_VALUES))
+                        MaxDisplayValue = If(TypeOf _Message Is SDILabel, CType(_Message, SDILabel).Label, CType(_Message, Label)).SSMName(CType(3, SSM_VALUES))
                 End Select
         End Select
     End Sub
@@ -578,10 +578,7 @@ Public Class DataItem
     Friend Overrides Sub SaveXML(ByRef xmlwr As System.Xml.XmlTextWriter)
         Dim Pos As Integer
 
-        ' Hidden items and items without a name are never written, so they are lost on a save and
-        ' reload.
-        If Not Visible Then Exit Sub
-
+        ' Items without a name are never written, so they are lost on a save and reload.
         With xmlwr
             If Name <> "" Then
                 .WriteStartElement("dataitem")
@@ -589,6 +586,7 @@ Public Class DataItem
                 .WriteAttributeString("name", Name)
                 .WriteElementString("msb", MSBPos)
                 .WriteElementString("length", Length)
+                If Not Visible Then .WriteElementString("visible", CStr(Visible))
 
                 ' The conversion type decides which elements are written; fields irrelevant to it
                 ' are left out, and LoadXML keeps the current value for any missing element.

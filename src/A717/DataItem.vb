@@ -153,8 +153,7 @@ Public Class DataItem : Inherits DorbeRen.Data.BaseDataItem
 #End Region
 
     Friend Overrides Sub SaveXML(ByRef xmlwr As System.Xml.XmlTextWriter)
-        ' Hidden items and unnamed items are not written, so they are absent after a reload.
-        If Visible = False Then Exit Sub
+        ' Unnamed items are not written, so they are absent after a reload.
         With xmlwr
             If Name <> "" Then
                 .WriteStartElement("dataitem")
@@ -162,6 +161,7 @@ Public Class DataItem : Inherits DorbeRen.Data.BaseDataItem
                 .WriteAttributeString("name", Name)
                 .WriteElementString("msb", MSBPos)
                 .WriteElementString("length", Length)
+                If Visible = False Then .WriteElementString("visible", Visible)
                 ' Only msb and length are always written; the other child elements depend on the
                 ' conversion type. LoadXML accepts any of them in any order, whatever the type.
                 Select Case ConversionType
@@ -244,7 +244,6 @@ Public Class DataItem : Inherits DorbeRen.Data.BaseDataItem
                         Case "msbweight" : Me.MSBWeight = .ReadString
                         Case "precision" : Me.Precision = .ReadString
                         Case "units" : Me.Units = .ReadString
-                        ' Read if present, although SaveXML never writes this element.
                         Case "visible" : Me.Visible = .ReadString
                         Case "positiveprefix" : Me.PositivePrefix = .ReadString
                         Case "negativeprefix" : Me.NegativePrefix = .ReadString

@@ -637,7 +637,7 @@ ErrHandler:
                 ' export. On failure the state returns to IDLE and STOPPED carries
                 ' FILE_WRITE_ERROR.
                 filestream = New IO.FileStream(_CV_XMLFileName, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 2000000, True)
-                sw = New IO.StreamWriter(filestream, System.Text.Encoding.Default, 2000000)
+                sw = New IO.StreamWriter(filestream, New System.Text.UTF8Encoding(), 2000000)
             Catch ex As Exception
                 _HW._State = HW_STATE.IDLE
                 _HW.RaiseActionEvent(ACTION_TYPE.CONVERT, ACTION_EVENT.STOPPED, COMMONERR.FILE_WRITE_ERROR)
@@ -649,10 +649,10 @@ ErrHandler:
             sw.Write(vbTab + "<CreationDate>" + Format(Now, "dd MM yyyy HH:mm") + "</CreationDate>" + vbCrLf)
 
             If _CV_Params And CV_PARAMS.INC_PACKAGE_DEF Then
-                sw.Write(vbTab + "<Package>" + _HW.Package.Name + "</Package>" + vbCrLf)
+                sw.Write(vbTab + "<Package>" + System.Security.SecurityElement.Escape(_HW.Package.Name) + "</Package>" + vbCrLf)
             End If
 
-            sw.Write(vbTab + "<FileName>" + _FileName + "</FileName>" + vbCrLf)
+            sw.Write(vbTab + "<FileName>" + System.Security.SecurityElement.Escape(_FileName) + "</FileName>" + vbCrLf)
             ' & is needed where a number joins text. With +, VB would try numeric addition and
             ' fail on the markup string.
             sw.Write(vbTab & "<FileSize>" & _Size & "</FileSize>" & vbCrLf)
@@ -719,7 +719,7 @@ ErrHandler:
                                 ' 50000 * 25000 = 50. An event is raised only when the whole
                                 ' percent changes. Unlike sampling and playback, this value is not
                                 ' capped at 100.
-                                state = 100 / _Duration * (CurrentTime - _StartTime)
+                                state = If(_Duration = 0, 100, 100 / _Duration * (CurrentTime - _StartTime))
                                 If _CurPercentage <> state Then
                                     _CurPercentage = state
                                     _HW.RaiseActionEvent(ACTION_TYPE.CONVERT, ACTION_EVENT.PROGRESS, _CurPercentage)
@@ -780,7 +780,7 @@ ErrHandler:
 
             Try
                 filestream = New IO.FileStream(_CV_XMLFileName, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 2000000, True)
-                sw = New IO.StreamWriter(filestream, System.Text.Encoding.Default, 2000000)
+                sw = New IO.StreamWriter(filestream, New System.Text.UTF8Encoding(), 2000000)
             Catch ex As Exception
                 _HW._State = HW_STATE.IDLE
                 _HW.RaiseActionEvent(ACTION_TYPE.CONVERT, ACTION_EVENT.STOPPED, COMMONERR.FILE_WRITE_ERROR)
@@ -792,10 +792,10 @@ ErrHandler:
             sw.Write(vbTab + "<CreationDate>" + Format(Now, "dd MM yyyy HH:mm") + "</CreationDate>" + vbCrLf)
 
             If _CV_Params And CV_PARAMS.INC_PACKAGE_DEF Then
-                sw.Write(vbTab + "<Package>" + _HW.Package.Name + "</Package>" + vbCrLf)
+                sw.Write(vbTab + "<Package>" + System.Security.SecurityElement.Escape(_HW.Package.Name) + "</Package>" + vbCrLf)
             End If
 
-            sw.Write(vbTab + "<FileName>" + _FileName + "</FileName>" + vbCrLf)
+            sw.Write(vbTab + "<FileName>" + System.Security.SecurityElement.Escape(_FileName) + "</FileName>" + vbCrLf)
             sw.Write(vbTab & "<FileSize>" & _Size & "</FileSize>" & vbCrLf)
             sw.Write(vbTab + "<FileLength>" + Helper.ConvertMilliseconds(_Length) + "</FileLength>" + vbCrLf)
             sw.Write(vbTab + "<StartTime>" + Helper.ConvertMilliseconds(_StartTime) + "</StartTime>" + vbCrLf)
@@ -1009,7 +1009,7 @@ ErrHandler:
                 sb.Append("</Sample>")
                 sb.Append(vbCrLf)
 
-                state = 100 / _Duration * (CurrentTime - _StartTime)
+                state = If(_Duration = 0, 100, 100 / _Duration * (CurrentTime - _StartTime))
                 If _CurPercentage <> state Then
 
                     If state > 100 Then
@@ -1089,7 +1089,7 @@ ErrHandler:
                     Exit Sub
                 End If
 
-                state = 100 / _Duration * (_CurrentTime - _StartTime)
+                state = If(_Duration = 0, 100, 100 / _Duration * (_CurrentTime - _StartTime))
                 If _CurPercentage <> state Then
                     If state > 100 Then
                         _CurPercentage = 100

@@ -180,8 +180,7 @@ Public Class DataItem
 
 #Region "XML Serialisation"
 	Friend Overrides Sub SaveXML(ByRef xmlwr As System.Xml.XmlTextWriter)
-		' Hidden or unnamed items write nothing, so they are absent after a save and reload.
-		If Not Me.Visible Then Exit Sub
+		' Unnamed items write nothing, so they are absent after a save and reload.
 		With xmlwr
 			If Me.Name <> "" Then
 				xmlwr.WriteStartElement("dataitem")
@@ -193,6 +192,7 @@ Public Class DataItem
 				xmlwr.WriteElementString("msb", Me.MSBPos)
 
 				xmlwr.WriteElementString("length", Me.Length)
+				If Not Me.Visible Then xmlwr.WriteElementString("visible", Me.Visible)
 
                 ' Which optional elements are written depends on the conversion type. LoadXML
                 ' accepts any of them in any order.

@@ -60,6 +60,12 @@ Public Class A429Tests
       Assert.Equal(CLng(ti.Raw), di.Value(SDI_VALUES.SDI_01).Raw)
       Assert.Equal("55", di.Value(SDI_VALUES.SDI_00).DisplayValue)
       Assert.Equal(CLng(ti0.Raw), di.Value(SDI_VALUES.SDI_00).Raw)
+      ' an SDI label's source reads through its label: not editable on receive, SSM range by name
+      Dim sv As DataSource = rl.SDILabels(SDI_VALUES.SDI_01).Value
+      Dim lo As Double, hi As Double, slo As String = "", shi As String = ""
+      Assert.False(sv.Editable)
+      sv.GetRange(lo, slo, hi, shi, DataSource.DISPLAY_TYPE.SSM)
+      Assert.Equal("NORMAL", shi)
       ' a label with no traffic
       Assert.Equal(LABEL_STATUS.NO_DATA_RECEIVED, hw.A429_RxChannels(0).Labels(&O204).Status)
     Finally
@@ -118,6 +124,9 @@ Public Class A429Tests
       rl.SDILabels(SDI_VALUES.SDI_10).Name = "RIGHT"
       Dim s As [Set] = hw.A429_TxChannels(0).Sets(0)
       s.MinorCyclePeriod = 12.5
+      ' a hidden data item and a blank sequence item are kept
+      rl.DataItems.Add("Hidden", 2, 12, 0, 4, 8, CONVERSION_TYPE.CV_UNSIGNED_BIN, 0, "", "", "", "").Visible = False
+      s.MinorCycles(0).SequenceItems.Add()
       ti.SetValue(di, "1234")
       s.SaveValues()
       Assert.Equal(0, hw.Package.Save(path))
@@ -139,6 +148,7 @@ Public Class A429Tests
       Assert.Equal(16, di2.Length)
       Assert.Equal(32768.0, di2.MSBWeight)
       Assert.Equal("ft", di2.Units)
+      Assert.False(rl2.DataItems(1).Visible)
       Dim s2 As [Set] = hw2.A429_TxChannels(0).Sets(0)
       Assert.Equal("S1", s2.Name)
       Assert.True(s2.Active)
@@ -149,6 +159,10 @@ Public Class A429Tests
       Assert.Equal(SDI_VALUES.SDI_01, ti2.SDI)
       Assert.Equal(SSM_VALUES.SSM_11, ti2.SSM)
       Assert.Equal(ti.Raw, ti2.Raw)
+      Assert.Null(s2.MinorCycles(0).SequenceItems(1).TransmitItem)
+      Dim s3 As [Set] = hw2.A429_TxChannels(0).Sets.Add("S3")
+      s3.Copy(s2)
+      Assert.Null(s3.MinorCycles(0).SequenceItems(1).TransmitItem)
     Finally
       Finish(hw)
       System.IO.File.Delete(path)

@@ -110,6 +110,7 @@ Public Class A717Tests
       Dim tx As TxChannel = hw.A717_TxChannels(0)
       hw.A717_RxChannels(0).BarkerCode(SUBFRAME_TYPE.SUBFRAME_3) = &HA47
       tx.WordRate = WORD_RATE.WR_128
+      di.Visible = False
       ti = s1.TransmitItems(tx.Words(SF2, 5))
       ti.SetValue(di, "1234")
       tx.Sets(1).TransmitItems(3).FunctionRef = 2
@@ -136,6 +137,7 @@ Public Class A717Tests
       Assert.Equal("Altitude", di2.Name)
       Assert.Equal(12, di2.MSBPos)
       Assert.Equal(2048.0, di2.MSBWeight)
+      Assert.False(di2.Visible)
       Dim tx2 As TxChannel = hw2.A717_TxChannels(0)
       Assert.Equal(WORD_RATE.WR_128, tx2.WordRate)
       Assert.Equal(2, tx2.Sets.Count)

@@ -242,6 +242,12 @@ Public Class DeviceLogFileTests
     Assert.Equal(0, lf.StartPlayback(False, 5000, 0))
     WaitFor(Function() ev.Contains(ACTION_EVENT.STOPPED))
     Assert.Equal(HW_STATE.IDLE, hw.State)
+    ' an empty range (start on the end time) stops at its first tick
+    lf.StartTime = 100 : lf.EndTime = 100
+    ev.Clear()
+    Assert.Equal(0, lf.StartPlayback(False, 5, 0))
+    WaitFor(Function() ev.Contains(ACTION_EVENT.STOPPED))
+    Assert.Equal(105L, lf.CurrentTime)
   End Sub
 
   <Fact>
@@ -268,11 +274,13 @@ Public Class DeviceLogFileTests
     Assert.Equal(HW_STATE.IDLE, hw.State)
     ' names with markup characters are escaped in the exported definitions
     hw.A429_RxChannels(0).Labels(LBL).Name = "Alt & <Hdg>"
+    hw.Package.Name = "Böing & Co"
     ev.Clear()
     lf.StartConversion(CV_TYPE.EXPORT, x, CV_PARAMS.INC_PACKAGE_DEF)
     WaitFor(stopped)
     doc.Load(x)
     Assert.NotNull(doc.SelectSingleNode("//*[@Name='Alt & <Hdg>']"))
+    Assert.Equal("Böing & Co", doc.SelectSingleNode("/Log/Package").InnerText)
     ev.Clear()
     lf.StartConversion(CV_TYPE.SAMPLE, x, 0, 100)
     WaitFor(stopped)
@@ -281,6 +289,15 @@ Public Class DeviceLogFileTests
     Assert.Equal("Sampled", doc.DocumentElement.GetAttribute("Type"))
     Assert.True(doc.SelectNodes("/Log/Sample").Count >= 3)
     Assert.NotNull(doc.SelectSingleNode("/Log/Sample[last()]/A429/CH[@FL='RX']/*"))
+    ' a start past the end time gives an empty range: one sample, then a normal stop
+    lf.StartTime = 100 : lf.EndTime = 50
+    ev.Clear()
+    lf.StartConversion(CV_TYPE.SAMPLE, x, 0, 100)
+    WaitFor(stopped)
+    Assert.Equal(0L, ev(ev.Count - 1)(1))
+    doc.Load(x)
+    Assert.Equal(1, doc.SelectNodes("/Log/Sample").Count)
+    lf.StartTime = 0 : lf.EndTime = 0
     ' a sample rate of 0 never moves: only StopConversion ends it, reported as -1
     ev.Clear()
     lf.StartConversion(CV_TYPE.SAMPLE, x, 0, 0)

@@ -155,6 +155,11 @@ Public Class M1553Tests
       ch(5).EmulatedStatusWord.TerminalFlag = True
       ch(5)(3).DataWords.WordName(1) = "DistHi"
       ch.BusController.Sets.Add("S2", 2).MinorCyclePeriod = 40
+      ' a hidden data item and a blank sequence item are kept
+      ch(5).TxMessages(4)(0).Visible = False
+      Dim used As Double = ch.BusController(0)(0).UsedPeriod
+      ch.BusController(0)(0).SequenceItems.Add()
+      Assert.Equal(used, ch.BusController(0)(0).UsedPeriod)
       ' with live changes not persisted, a saved word is written even when the live one is 0
       hw.PersistSetValueChangesOnSave = False
       ch.BusController(0).SaveValues() : ch(5).EmulationSets(0).SaveValues()
@@ -171,6 +176,7 @@ Public Class M1553Tests
       Assert.Equal("DistHi", r(3).DataWords.WordName(1))
       Assert.True(r(3)(1).DoubleWord)
       Assert.Equal("Temp", r.TxMessages(4)(0).Name)
+      Assert.False(r.TxMessages(4)(0).Visible)
       Assert.Equal(CONVERSION_TYPE.CV_HEX, r.ModeMessages(VEC)(0).ConversionType)
       Dim s As BC.Set = ch.BusController(0)
       Assert.True(s.Active)
@@ -180,6 +186,7 @@ Public Class M1553Tests
       Assert.Equal(&H5678, s.TransmitItems(0)(2).Raw)
       Assert.Equal(BUS_HALF.B, s(0)(1).Bus)
       Assert.Same(s.TransmitItems(2), s(0)(2).TransmitItem)
+      Assert.Null(s(0)(3).TransmitItem)
       Assert.Equal(77, r.EmulationSets(0).Messages(4).DataWords(0).Raw)
       Assert.Equal(&HABCD, r.EmulationSets(0).Messages(0).DataWords(VEC).Raw)
     Finally

@@ -102,6 +102,8 @@ Public Class ZeusTests
     Assert.Equal("BC1", hw.M1553_Channels(0).BusController.Sets(0).Name)
     Assert.True(rt.Emulated)
     Assert.Equal(1, rt.EmulationSets.Count)
+    ' in the RT emulator too, odd parity is the good one
+    Assert.Equal(DorbeRen.PARITY.BAD, rt.EmulationSets(0).Messages(2).DataWords(0).Parity)
     Assert.Equal(1, p.PageGroups.Count)
     Assert.Equal("Page1", p.PageGroups(0).Pages(0).Name)
     Assert.Equal(3, p.PageGroups(0).Pages(0).PageItems.Count)

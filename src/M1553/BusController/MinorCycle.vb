@@ -32,11 +32,11 @@ Public Class MinorCycle
     <Category("General")> _
     Public ReadOnly Property UsedPeriod() As Double
         Get
-            ' Each sequence item must have a transmit item, or this sum fails. The total is summed
-            ' as Decimal and returned as Double.
+            ' Sequence items with no transmit item add nothing. The total is summed as Decimal and
+            ' returned as Double.
             Dim Total As Decimal = 0
             For Each SequenceItem As SequenceItem In Me._SequenceItemCollection
-                Total += CType(SequenceItem.TransmitItem.TransmitTime, Decimal)
+                If SequenceItem.TransmitItem IsNot Nothing Then Total += CType(SequenceItem.TransmitItem.TransmitTime, Decimal)
             Next
             Return CDbl(Total)
         End Get

@@ -186,9 +186,9 @@ Public Class SequenceItem
     Friend Sub SaveXML(ByRef xmlwr As XmlTextWriter)
         With xmlwr
             .WriteStartElement("sequenceitem")
-            ' Only the transmit item's number is written. MinorCycle.LoadXML resolves it through
-            ' the set's TransmitItems indexer, so numbering must match on load.
-            .WriteAttributeString("transmititem", Me._TransmitItem.Number)
+            ' Only the transmit item's number is written, -1 for none. MinorCycle.LoadXML resolves
+            ' it through the set's TransmitItems indexer, so numbering must match on load.
+            .WriteAttributeString("transmititem", If(Me._TransmitItem Is Nothing, -1, Me._TransmitItem.Number))
             ' The bus is written as its enum integer and read back with CInt.
             .WriteAttributeString("bus", Me._Bus)
             .WriteEndElement()
