@@ -167,12 +167,14 @@ Public Class DataSource
                         MaxValue = 4294967295.0
                         MaxDisplayValue = "4294967295"
                     Case A429.DataSource.DISPLAY_TYPE.SSM
+                        ' An SDI label takes its SSM names from the label it belongs to.
+                        Dim lb As Label = If(TypeOf _Message Is SDILabel, CType(_Message, SDILabel).Label, CType(_Message, Label))
                         MinValue = 0
-                        MinDisplayValue = If(TypeOf _Message Is SDILabel, CType(_Message, SDILabel).Label, CType(_Message, Label)).SSMName(CType(0, SSM_VALUES))
+                        MinDisplayValue = lb.SSMName(CType(0, SSM_VALUES))
                         ' The SSM field is treated as taking the four values 0 to 3; the display
                         ' ends use the label's text for those values.
                         MaxValue = 3
-                        MaxDisplayValue = If(TypeOf _Message Is SDILabel, CType(_Message, SDILabel).Label, CType(_Message, Label)).SSMName(CType(3, SSM_VALUES))
+                        MaxDisplayValue = lb.SSMName(CType(3, SSM_VALUES))
                 End Select
         End Select
     End Sub
